@@ -320,7 +320,7 @@ Partial Public Class SDRPlay
     Public WriteOnly Property Antenna As mir_sdr_RSPII_AntennaSelectT
         Set(value As mir_sdr_RSPII_AntennaSelectT)
             ' HiZ maps to Hi_Z and B maps to B; A and any other value map to A.
-            SelectedAntenna = If(value = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_HiZ, SdrplayApi3Adapter.AntennaPort.Hi_Z, If(value = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_B, SdrplayApi3Adapter.AntennaPort.B, SdrplayApi3Adapter.AntennaPort.A))
+            SelectedAntenna = If(value = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_HiZ, SdrplayApi3Adapter.AntennaPort.HiZ, If(value = mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_B, SdrplayApi3Adapter.AntennaPort.B, SdrplayApi3Adapter.AntennaPort.A))
         End Set
     End Property
     ''' <summary>

@@ -213,7 +213,7 @@ Public Class SDRPlay2RSS
                 ' May be called from any thread; HandleRssControlCommand marshals itself onto the
                 ' UI thread.
                 device.ControlCommandHandler = AddressOf HandleRssControlCommand
-                device.RSSOutputDepth = If(RSS14BitMenuItem.Checked, RSS.RSSOutputBits.Bits14, RSS.RSSOutputBits.Bits12)
+                device.RSSOutputDepth = If(RSS14BitMenuItem.Checked, RSS.RSSOutputBits.fourteenbit, RSS.RSSOutputBits.twelvebit)
 
                 device.LogScale = LogScaleMenuItem.Checked
                 device.winflag = StreamWindowingMenuItem.Checked
@@ -462,7 +462,7 @@ Public Class SDRPlay2RSS
                         device.RSSScale = CDbl(ParseDecimal(RSSScaleBox.Text))
                         controlOriginalCaptured = False
                         device.ControlCommandHandler = AddressOf HandleRssControlCommand
-                        device.RSSOutputDepth = If(RSS14BitMenuItem.Checked, RSS.RSSOutputBits.Bits14, RSS.RSSOutputBits.Bits12)
+                        device.RSSOutputDepth = If(RSS14BitMenuItem.Checked, RSS.RSSOutputBits.fourteenbit, RSS.RSSOutputBits.twelvebit)
                         device.TrigThreshold = triggerthreshold
                         device.backgroundaveragecount = backgroundaveragecount
                         ' Frames = seconds × sample rate / frame size. For example, 10 s × 12 MHz

@@ -1185,7 +1185,7 @@ Partial Public Class SdrplayApi3Adapter
     Private Function GetFn(Of T)(name As String) As T
         Dim p = GetProcAddress(_hMod, name)
         If p = IntPtr.Zero Then Throw New MissingMethodException("GetProcAddress failed for: " & name)
-        Return CType(Marshal.GetDelegateForFunctionPointer(p, GetType(T)), T)
+        Return DirectCast(CObj(Marshal.GetDelegateForFunctionPointer(p, GetType(T))), T)
     End Function
 
     ''' <summary>

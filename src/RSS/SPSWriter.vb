@@ -35,11 +35,11 @@ Public Class SPSWriter
 
   Public Sub New(numberofspectra As Integer, numberofspectralchannels As Integer, circularmode As Boolean, Optional wordsize As ColorRes = ColorRes.twelvebit, Optional ByVal reccount As Integer = 1)
     receivercount = reccount
-    cres = wordsize
+    c = wordsize
     circular = circularmode
     ' The argument sets naxis2 to the channel count and allocates one row per spectrum.
     naxis1(numberofspectralchannels) = numberofspectra
-    Select Case cres
+    Select Case c
       Case ColorRes.tenbit
         bitmax = 1023
         bitmin = 0
@@ -123,7 +123,7 @@ Public Class SPSWriter
     l(3) = sprintf("STEPS%d", naxis2)
     l(4) = "DUALSPECFILE" & (receivercount <> 1).ToString
     l(5) = sprintf("RCVR%d", receivercount)
-    l(6) = sprintf("COLORRES%d", cres)
+    l(6) = sprintf("COLORRES%d", c)
     l(7) = sprintf("*]]*")
     Dim l2 As Integer = 0
     For i As Integer = 0 To l.Length - 1
