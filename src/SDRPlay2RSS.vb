@@ -9,7 +9,7 @@ Public Class SDRPlay2RSS
     Private Shared MHz As Double = 1000000.0R
     Private Shared kHz As Double = 1.0R * 1000
 
-    Public ServerPort As Integer
+    Public ServerPort As Integer = 8888
     ''' <summary>
     ''' One stop request shared by both modes. It is passed to the device run and reset when a run
     ''' ends.
@@ -460,6 +460,7 @@ Public Class SDRPlay2RSS
                         device.GainReduction = gr
                         device.Offset = offset
                         device.RSSScale = CDbl(ParseDecimal(RSSScaleBox.Text))
+                        device.ServerPort = ServerPort
                         controlOriginalCaptured = False
                         device.ControlCommandHandler = AddressOf HandleRssControlCommand
                         device.RSSOutputDepth = If(RSS14BitMenuItem.Checked, RSS.RSSOutputBits.fourteenbit, RSS.RSSOutputBits.twelvebit)
