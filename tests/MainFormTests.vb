@@ -1,0 +1,64 @@
+Imports System.IO
+
+Public Class MainFormTests
+    <Fact>
+    Sub StartShowsInitialized()
+        Using form = OpenMainForm()
+            Assert.Equal("Initialized.", form.StatusText.Text)
+            Assert.Equal(5, form.FrameSizeBox1.SelectedIndex)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub SavedConfigLoadsBackWithTheSameValues()
+        Dim path As String = IO.Path.Combine(NewFolder(), "a.config")
+        Using form = OpenMainForm()
+            form.CenterFrequencyBox.Text = "100.5"
+            form.RFBandwidthBox.SelectedIndex = 3
+            form.RecordRangeBox.Text = "1.2"
+            form.SampleRateBox.Text = "8"
+            form.FrameSizeBox1.SelectedIndex = 7
+            form.IntDataSinkBox.SelectedIndex = 2
+            form.SIDRetriesBox.SelectedIndex = 4
+            form.LogScaleMenuItem.PerformClick()
+            form.RSS14BitMenuItem.PerformClick()
+            form.GainUpButton.PerformClick()
+            form.saveconfig(path)
+        End Using
+        Using form = OpenMainForm()
+            Assert.Equal(path, form.loadconfig(path))
+            Assert.Equal("100.5", form.CenterFrequencyBox.Text)
+            Assert.Equal(3, form.RFBandwidthBox.SelectedIndex)
+            Assert.Equal("1.2", form.RecordRangeBox.Text)
+            Assert.Equal("8", form.SampleRateBox.Text)
+            Assert.Equal(7, form.FrameSizeBox1.SelectedIndex)
+            Assert.Equal(2, form.IntDataSinkBox.SelectedIndex)
+            Assert.Equal(4, form.SIDRetriesBox.SelectedIndex)
+            Assert.True(form.LogScaleMenuItem.Checked)
+            Assert.True(form.StreamLogScaleMenuItem.Checked)
+            Assert.True(form.RSS14BitMenuItem.Checked)
+            Assert.Equal("Gain reduction (41)", form.GainReductionBox.Text)
+            Assert.Equal("Configuration loaded.", form.StatusText.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub RunWithAMissingConfigSaysSo()
+        File.WriteAllText("ObservatoryLast.obs", Obs)
+        Using form As New SDRPlay2RSS()
+            CallPrivate(form, "ProcessStartupArguments", New Object() {New String() {"SDRPlay2RSS.exe", "-run", "missing.config"}})
+            form.Show()
+            Application.DoEvents()
+            Assert.Equal("Startup configuration not found: missing.config", form.StatusText.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub ControlCommandsWithoutAReceiverAreRefused()
+        Using form = OpenMainForm()
+            Assert.Equal("5|ERROR|MISSING_COMMAND", CallPrivate(form, "HandleRssControlCommand", "5"))
+            Assert.Equal("5|ERROR|RECEIVER_NOT_RUNNING", CallPrivate(form, "HandleRssControlCommand", "5|HELLO"))
+            Assert.Equal("6|ERROR|RECEIVER_NOT_RUNNING", CallPrivate(form, "HandleRssControlCommand", "6|SET|GR|30"))
+        End Using
+    End Sub
+End Class
