@@ -25,10 +25,8 @@ Namespace RSS
             With binReader
                 Dim idText As String = New String(.ReadChars(10))
                 Dim s, s2 As Double
-                s = .ReadDouble
-                s2 = .ReadDouble
-                freqcent = 0.5 * (s + s2)
-                freqspan = s2 - s
+                dateobs = #1/1/1900#.AddDays(.ReadDouble)
+                dateend = #1/1/1900#.AddDays(.ReadDouble)
                 latitude = .ReadDouble
                 longitude = .ReadDouble
                 .ReadDouble()
@@ -48,7 +46,7 @@ Namespace RSS
                 fmt = fmt.Substring(4, fmt.Length - 9)
                 Dim words() As String = fmt.Split({Chr(&HFF), "?"c})
                 ' Each word is a fixed-length key followed by a value. These values replace the
-                ' naxis1 and frequencies read from the binary header. CDbl parses with the current
+                ' naxis1 read from the binary header and give the frequencies. CDbl parses with the current
                 ' culture's decimal separator.
                 naxis1 = CInt(words(0).Substring(6))
                 s = CDbl(words(1).Substring(4))
@@ -82,6 +80,7 @@ Namespace RSS
                 For i As Integer = 0 To r.Length - 1
                     r(i) = binReader.ReadInt16()
                 Next
+                binReader.ReadBytes(2) ' the FE FE trailer that SPSWriter writes after each spectrum
                 Static q() As Byte = New Byte(2 * receivercount * naxis2 - 1) {}
                 Buffer.BlockCopy(r, 0, q, 0, 2 * receivercount * naxis2)
                 ' Reversing all bytes swaps each value's byte pair and also reverses the value
