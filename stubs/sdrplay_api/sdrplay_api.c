@@ -92,7 +92,9 @@ int sdrplay_api_GetDevices(DeviceT *devices, uint32_t *numDevs, uint32_t maxDevs
 }
 
 int sdrplay_api_SelectDevice(DeviceT *device) {
-    if (device->SerNo[0] == 0) return fail(InvalidParam, "SelectDevice", "no such device");
+    /* The one receiver is selected whatever the record's serial holds: Mono hands this record
+     * over with the serial as a pointer, not as the 64 characters the declaration names. */
+    if (device == NULL) return fail(InvalidParam, "SelectDevice", "no device");
     selected = device->tuner == 2 ? 2 : 1;
     device->dev = &deviceParams;
     memset(&devParams, 0, sizeof devParams);
