@@ -42,14 +42,13 @@ Partial Public Class SDRPlay
     End Function
 
     ''' <summary>
-    ''' Starts the sample flow and the spectral processing for a run.
+    ''' Prepares the frame buffers and the spectral processing for a run.
     ''' </summary>
     Private Sub StartRun(inttime As Double, threads As Integer, Optional tapspath As String = Nothing)
         do_exit = False
         ReDim ibuf(N - 1), qbuf(N - 1), iq(N2 - 1)
         spec = New SpectralProcessing(N, threads, inttime, k, 4, tapspath)
         spec.WindowFlag = windowflag
-        _api3.SetConsumeEnabled(True)
         lastpump = Now
     End Sub
 
@@ -142,6 +141,7 @@ Partial Public Class SDRPlay
                 server.WaitForConnection(stopflag)
                 If stopflag OrElse do_exit Then Return
             End If
+            _api3.SetConsumeEnabled(True)
             Dim calls As Integer = 0, latency As Integer = CInt(spec.Latency)
             Do
                 Dim slot As Integer = calls Mod latency
@@ -263,6 +263,7 @@ Partial Public Class SDRPlay
         circbufTriggerFlag = False
         Try
             StartRun(N / SampleRate, 1)
+            _api3.SetConsumeEnabled(True)
             Do While ReadFrame(frame, 0, stopflag, 0.2)
                 Dim duration As Long = Math.Max(1, StreamingDuration)
                 Dim triggered As Boolean = TrigThreshold <= 0 OrElse circbufTriggerFlag
