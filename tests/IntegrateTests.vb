@@ -12,34 +12,6 @@ Public Class IntegrateTests
         Environment.SetEnvironmentVariable("SDRPLAY_STUB_HWVER", Nothing)
     End Sub
 
-    ''' <summary>Loads a config for sink (0 RSS, 1 SPS, 2 SID) at 2 MHz, frames of 2^8.</summary>
-    Shared Function Configure(form As SDRPlay2RSS, sink As Integer, datapath As String, Optional centre As String = "27", Optional span As String = "1.5", Optional port As Integer = 0) As String
-        Dim config As String = Path.Combine(datapath, "test.config")
-        form.saveconfig(config)
-        Dim x As String = File.ReadAllText(config) & "<serverport>" & port & "</serverport>"
-        Dim values As New Dictionary(Of String, String) From {
-            {"centerfrequency", centre}, {"rfbandwidth", "3"}, {"samplerate", "2"}, {"framesize", "5"}, {"recordrange", span},
-            {"integrationtime", "0.05"}, {"rssscale", "0.01"}, {"offset", "0"}, {"logscale", "True"},
-            {"intdatasinkbox", sink.ToString()}, {"integratedatapath", datapath}}
-        For Each v In values
-            x = Text.RegularExpressions.Regex.Replace(x, "<" & v.Key & ">.*?</" & v.Key & ">", "<" & v.Key & ">" & v.Value & "</" & v.Key & ">")
-        Next
-        File.WriteAllText(config, x)
-        form.loadconfig(config)
-        Return config
-    End Function
-
-    ''' <summary>Clicks the button again after ms milliseconds, as a user stops a run.</summary>
-    Shared Function ClickAfter(button As Button, ms As Integer) As Timer
-        Dim t As New Timer With {.Interval = ms}
-        AddHandler t.Tick, Sub()
-                               t.Stop()
-                               button.PerformClick()
-                           End Sub
-        t.Start()
-        Return t
-    End Function
-
     Shared Function FreePort() As Integer
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
@@ -105,7 +77,7 @@ Public Class IntegrateTests
     Sub IntegrateServesAnRssClient()
         Using form = OpenMainForm()
             Dim port = FreePort()
-            Configure(form, 0, NewFolder(), port:=port)
+            Configure(form, NewFolder(), "intdatasinkbox", "0", "serverport", port.ToString())
             Dim client = Task.Run(Function() RssClient(port))
             Using ClickAfter(form.IntegrateButton, 30000)
                 form.IntegrateButton.PerformClick()
@@ -127,7 +99,7 @@ Public Class IntegrateTests
     Sub IntegrateWritesAnSpsFile()
         Using form = OpenMainForm()
             Dim folder = NewFolder()
-            Configure(form, 1, folder)
+            Configure(form, folder, "intdatasinkbox", "1")
             ClickAfter(form.IntegrateButton, 1500)
             form.IntegrateButton.PerformClick()
             Dim files = Directory.GetFiles(folder, "*.sps", SearchOption.AllDirectories)
@@ -148,7 +120,7 @@ Public Class IntegrateTests
         Environment.SetEnvironmentVariable("SDRPLAY_STUB_TONE_HZ", "60000")
         Using form = OpenMainForm()
             Dim folder = NewFolder()
-            Configure(form, 2, folder, "1", "2")
+            Configure(form, folder, "intdatasinkbox", "2", "centerfrequency", "1", "recordrange", "2")
             ClickAfter(form.IntegrateButton, 1500)
             form.IntegrateButton.PerformClick()
             Dim files = Directory.GetFiles(folder, "*.csv", SearchOption.AllDirectories)

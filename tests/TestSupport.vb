@@ -20,6 +20,39 @@ Module TestSupport
         Return form
     End Function
 
+    ''' <summary>
+    ''' Loads a config as File > Load does: the form's own saved config at 2 MHz, frames of 2^8,
+    ''' 27 MHz with 1.5 MHz recorded, log scale, data under folder, and tags set as given in pairs.
+    ''' </summary>
+    Sub Configure(form As SDRPlay2RSS, folder As String, ParamArray tagsAndValues As String())
+        Dim config As String = Path.Combine(folder, "test.config")
+        form.saveconfig(config)
+        Dim values As New Dictionary(Of String, String) From {
+            {"centerfrequency", "27"}, {"rfbandwidth", "3"}, {"samplerate", "2"}, {"framesize", "5"}, {"recordrange", "1.5"},
+            {"integrationtime", "0.05"}, {"rssscale", "0.01"}, {"offset", "0"}, {"logscale", "True"},
+            {"integratedatapath", folder}, {"streamingdatapath", folder}, {"serverport", "8888"}}
+        For i As Integer = 0 To tagsAndValues.Length - 1 Step 2
+            values(tagsAndValues(i)) = tagsAndValues(i + 1)
+        Next
+        Dim x As String = File.ReadAllText(config) & "<serverport></serverport>"
+        For Each v In values
+            x = Text.RegularExpressions.Regex.Replace(x, "<" & v.Key & ">.*?</" & v.Key & ">", "<" & v.Key & ">" & v.Value & "</" & v.Key & ">")
+        Next
+        File.WriteAllText(config, x)
+        form.loadconfig(config)
+    End Sub
+
+    ''' <summary>Clicks the button after ms milliseconds, as a user does during a run.</summary>
+    Function ClickAfter(button As Button, ms As Integer) As Timer
+        Dim t As New Timer With {.Interval = ms}
+        AddHandler t.Tick, Sub()
+                               t.Stop()
+                               button.PerformClick()
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
     Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
         Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
     End Function

@@ -1,0 +1,85 @@
+Imports System.IO
+
+''' <summary>
+''' Stream as a user runs it, on the stand-in receiver's tone at 27.25 MHz (channel 128 of 193),
+''' records of 0.05 s: 391 frames of 2^8 at 2 MHz.
+''' </summary>
+Public Class StreamTests
+    Const Frames As Integer = 391
+
+    Public Sub New()
+        Environment.SetEnvironmentVariable("SDRPLAY_STUB_TONE_HZ", "27250000")
+        Environment.SetEnvironmentVariable("SDRPLAY_STUB_HWVER", Nothing)
+    End Sub
+
+    Shared Function Run(form As SDRPlay2RSS, folder As String, ms As Integer, ParamArray tagsAndValues As String()) As String()
+        Configure(form, folder, {"streamingrecordtime", "0.05"}.Concat(tagsAndValues).ToArray())
+        Using ClickAfter(form.StreamingButton, ms)
+            form.StreamingButton.PerformClick()
+        End Using
+        Dim files = Directory.GetFiles(folder, "*.*", SearchOption.AllDirectories).Where(Function(f) Not f.EndsWith(".config")).ToArray()
+        Array.Sort(files)
+        Return files
+    End Function
+
+    <Fact>
+    Sub StreamWritesOneSpectrumAFrame()
+        Using form = OpenMainForm()
+            Dim files = Run(form, NewFolder(), 1500, "strdatasinkbox", "0")
+            Assert.True(files.Length >= 2)
+            Dim reader As New RSS.SPSReader(files(0))
+            Assert.Equal(Frames, reader.naxis1)
+            Assert.Equal(193, CInt(reader.naxis2))
+            For n As Integer = 1 To Frames
+                Dim s = reader.spectrum()
+                Assert.Equal(128, Array.IndexOf(s, s.Max()))
+            Next
+            reader.close()
+        End Using
+    End Sub
+
+    <Fact>
+    Sub StreamWritesRawSamples()
+        Using form = OpenMainForm()
+            Dim files = Run(form, NewFolder(), 1500, "strdatasinkbox", "1")
+            Assert.True(files.Length >= 2)
+            Dim raw = File.ReadAllBytes(files(0))
+            Assert.Equal(Frames * 256 * 4, raw.Length)
+            Dim frame(1023) As Byte, power(255) As Double
+            Array.Copy(raw, 100 * 1024, frame, 0, 1024)
+            Dim spec As New SpectralProcessing(256, 1, 1.0)
+            spec.run(frame, power)
+            spec.close()
+            Assert.Equal(32, Array.IndexOf(power, power.Max()))
+        End Using
+    End Sub
+
+    <Fact>
+    Sub TriggerHoldsRecordingUntilTheSignalRises()
+        Using form = OpenMainForm()
+            Dim folder = NewFolder()
+            Dim before As Integer = -1
+            Dim lower As New Timer With {.Interval = 800}
+            AddHandler lower.Tick, Sub()
+                                       lower.Stop()
+                                       before = Directory.GetFiles(folder, "*.sps", SearchOption.AllDirectories).Length
+                                       For i As Integer = 1 To 40
+                                           form.GainDownButton.PerformClick()
+                                       Next
+                                   End Sub
+            lower.Start()
+            Dim files = Run(form, folder, 2000, "strdatasinkbox", "0", "gainreduction", "59", "trigthreshold", "10")
+            Assert.Equal(0, before)
+            Assert.Single(files)
+            Dim reader As New RSS.SPSReader(files(0))
+            Assert.Equal(Frames, reader.naxis1)
+            Dim levels As New List(Of Integer)
+            For n As Integer = 1 To Frames
+                levels.Add(reader.spectrum()(128))
+            Next
+            reader.close()
+            ' The record holds the onset: the tone rises within it.
+            Assert.True(levels.Take(50).Average() + 100 < levels.Skip(Frames - 50).Average())
+        End Using
+    End Sub
+End Class
