@@ -25,9 +25,9 @@ define runfolder
 	cp -r $(OUT)/. $(1)/
 	cp build/libkernel32.so $(1)/
 	cp build/sdrplay_api.so '$(1)/$(API)'
-	mkdir -p $(1)/x64 $(1)/registry/SOFTWARE/SDRplay/Service/API
+	mkdir -p $(1)/x64 $(1)/registry/LocalMachine/software/sdrplay/service/api
 	cp build/sdrplay_api.so $(1)/x64/sdrplay_api.dll
-	printf '<values>\n<value name="Install_Dir" type="string">%s</value>\n</values>\n' "$$(cd $(1) && pwd)" > $(1)/registry/SOFTWARE/SDRplay/Service/API/values.xml
+	printf '<values>\n<value name="Install_Dir" type="string">%s</value>\n</values>\n' "$$(cd $(1) && pwd)" > $(1)/registry/LocalMachine/software/sdrplay/service/api/values.xml
 	cp src/LPF00025604.fcf $(1)/
 endef
 
