@@ -1,0 +1,41 @@
+Imports System.IO
+
+Public Class ObservatoryTests
+    <Fact>
+    Sub ObservatoryFileSavesAndLoadsBack()
+        Dim folder = NewFolder()
+        File.WriteAllText(Path.Combine(folder, "a.obs"), Obs)
+        Using o As New ObservatoryData(folder, "a.obs")
+            Assert.Equal("Tester", o.ObserverBox.Text)
+            o.ObserverBox.Text = "Ann"
+            o.SIDTransmittersListBox.SelectedIndices.Add(16)
+            o.SIDBGBox.Text = "3,5"
+            o.saveconfig("b.obs")
+        End Using
+        Using o As New ObservatoryData(folder, "b.obs")
+            Assert.Equal("Ann", o.data.observer)
+            Assert.Equal("Home", o.data.cc)
+            Assert.Equal(50.0, o.data.latitude)
+            Assert.Equal("NWC, NAA, MSF", o.sidstations())
+            Assert.Equal({New Double() {19800, 200}, New Double() {24000, 200}, New Double() {60000, 200}}, o.sidfreqlist())
+            Assert.Equal({3000.0, 5000.0}, o.sidbg())
+        End Using
+    End Sub
+
+    <Fact>
+    Sub ExitHidesTheFormAndKeepsTheValues()
+        Dim folder = NewFolder()
+        File.WriteAllText(Path.Combine(folder, "a.obs"), Obs)
+        Using o As New ObservatoryData(folder, "a.obs")
+            o.Show()
+            o.SIDExpandButton.PerformClick()
+            Assert.Equal("SID<<", o.SIDExpandButton.Text)
+            o.LocationBox.Text = "There"
+            o.LatitudeBox.Text = "not a number"
+            o.ExitToolStripMenuItem1.PerformClick()
+            Assert.False(o.Visible)
+            Assert.Equal("There", o.data.location)
+            Assert.Equal(50.0, o.data.latitude)
+        End Using
+    End Sub
+End Class
