@@ -124,20 +124,67 @@ Public Class IntegrateTests
     <Fact>
     Sub IntegrateWritesAnSpsFile()
         Using form = OpenMainForm()
-            Dim folder = NewFolder()
-            Configure(form, folder, "intdatasinkbox", "1")
-            ClickAfter(form.IntegrateButton, 1500)
-            form.IntegrateButton.PerformClick()
-            Dim files = Directory.GetFiles(folder, "*.sps", SearchOption.AllDirectories)
-            Assert.Single(files)
-            Dim reader As New RSS.SPSReader(files(0))
-            Assert.Equal(193, CInt(reader.naxis2))
-            Assert.InRange(reader.naxis1, 5, 40)
-            For n As Integer = 1 To reader.naxis1
-                Dim s = reader.spectrum()
+            Dim result = RunSps(form, 1500)
+            Assert.Equal(193, CInt(result.Item1.naxis2))
+            Assert.InRange(result.Item2.Count, 5, 40)
+            For Each s In result.Item2
                 Assert.Equal(128, Array.IndexOf(s, s.Max()))
             Next
-            reader.close()
+        End Using
+    End Sub
+
+    ''' <summary>Integrate in FD->SPS for ms milliseconds; the spectra of the file written.</summary>
+    Shared Function RunSps(form As SDRPlay2RSS, ms As Integer, ParamArray tagsAndValues As String()) As Tuple(Of RSS.SPSReader, List(Of Short()))
+        Dim folder = NewFolder()
+        Configure(form, folder, {"intdatasinkbox", "1"}.Concat(tagsAndValues).ToArray())
+        Using ClickAfter(form.IntegrateButton, ms)
+            form.IntegrateButton.PerformClick()
+        End Using
+        Dim reader As New RSS.SPSReader(Directory.GetFiles(folder, "*.sps", SearchOption.AllDirectories).Single())
+        Dim spectra As New List(Of Short())
+        For n As Integer = 1 To reader.naxis1
+            spectra.Add(reader.spectrum())
+        Next
+        reader.close()
+        Return Tuple.Create(reader, spectra)
+    End Function
+
+    <Fact>
+    Sub RecordRangeCutsChannelsInFrequencyOrder()
+        Using form = OpenMainForm()
+            ' 26.9 to 27.3 MHz: channels 115 to 166 of 256 in frequency order, the tone at 160.
+            Dim result = RunSps(form, 1000, "recordrange", "26.9;27.3")
+            Assert.Equal(52, CInt(result.Item1.naxis2))
+            Assert.Equal(27000000.0 + (115 - 128) * 7812.5, result.Item1.freqcent - result.Item1.freqspan / 2, 0)
+            Assert.Equal(27000000.0 + (166 - 128) * 7812.5, result.Item1.freqcent + result.Item1.freqspan / 2, 0)
+            For Each s In result.Item2
+                Assert.Equal(160 - 115, Array.IndexOf(s, s.Max()))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Sub BackgroundIsTheMeanOfTheFirstSpectraAndIsSubtracted()
+        Using form = OpenMainForm()
+            Dim spectra = RunSps(form, 1500, "backgroundaverageenable", "True", "backgroundaveragecount", "3").Item2
+            Assert.True(spectra.Count > 6)
+            For i As Integer = 0 To spectra.Count - 1
+                ' Log scale, scale 0.01: the tone is about 60 dB, 2500 before; after it, near 0 dB.
+                If i < 3 Then Assert.InRange(spectra(i)(128), 2000, 3000) Else Assert.InRange(spectra(i).Max(), 0, 150)
+            Next
+            ' Background subtraction is off again after the run.
+            Assert.False(form.BackgroundSubtractionToolStripMenuItem.Checked)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub LinearScaleGivesPower()
+        Using form = OpenMainForm()
+            ' The tone's power per channel is 80^2 * 256 = 1.6e6, the noise's 128: scaled by 1e-7 * 4095.
+            For Each s In RunSps(form, 1000, "logscale", "False", "rssscale", "1E-07").Item2
+                Assert.InRange(s(128), 400, 1000)
+                Assert.Equal(0, s.OrderBy(Function(v) v).ElementAt(96))
+            Next
         End Using
     End Sub
 
