@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports System.IO
 
 Public Class MainFormTests
@@ -59,6 +60,29 @@ Public Class MainFormTests
             Assert.Equal("5|ERROR|MISSING_COMMAND", CallPrivate(form, "HandleRssControlCommand", "5"))
             Assert.Equal("5|ERROR|RECEIVER_NOT_RUNNING", CallPrivate(form, "HandleRssControlCommand", "5|HELLO"))
             Assert.Equal("6|ERROR|RECEIVER_NOT_RUNNING", CallPrivate(form, "HandleRssControlCommand", "6|SET|GR|30"))
+        End Using
+    End Sub
+End Class
+
+Public Class DarkModeTests
+    <Fact>
+    Sub DarkModeStylesOpenAndNewFormsAndIsStored()
+        Using form = OpenMainForm()
+            Dim item = form.FileMenuItem.DropDownItems("DarkModeMenuItem")
+            Dim dark As Boolean = Not DarkTheme.IsDarkMode
+            Assert.Equal(If(dark, "&Dark mode", "&Light mode"), item.Text)
+            item.PerformClick()
+            Try
+                Dim window = If(dark, Color.FromArgb(32, 32, 32), SystemColors.Control)
+                Assert.Equal(window, form.BackColor)
+                Using list As New FormSelectDevice()
+                    Assert.Equal(window, list.BackColor)
+                    Assert.Equal(If(dark, Color.FromArgb(55, 55, 58), SystemColors.Window), list.ListBox1.BackColor)
+                End Using
+                Assert.Equal(If(dark, 1, 0), CInt(Application.UserAppDataRegistry.GetValue("DarkMode")))
+            Finally
+                item.PerformClick()
+            End Try
         End Using
     End Sub
 End Class
