@@ -1,5 +1,6 @@
 # make test: builds the program, its stand-ins and tests, and runs the tests under Xvfb.
 # make start: builds and starts the program from the run folder run/.
+SHELL := /bin/bash
 CONFIG ?= Debug
 OUT := src/bin/$(CONFIG)/net48
 TESTOUT := tests/bin/$(CONFIG)/net48
@@ -38,7 +39,7 @@ run: build
 test: build
 	$(call runfolder,$(TESTOUT))
 	cd $(TESTOUT) && MONO_REGISTRY_PATH=$$PWD/registry PATH=$(CURDIR)/stubs/cmd:$$PATH \
-		xvfb-run -a mono $(XUNIT) SDRPlay2RSS.Tests.dll -parallel none -noshadow -noappdomain
+		xvfb-run -a -n $$((100 + RANDOM % 800)) mono $(XUNIT) SDRPlay2RSS.Tests.dll -parallel none -noshadow -noappdomain
 
 start: run
 	cd run && MONO_REGISTRY_PATH=$$PWD/registry PATH=$(CURDIR)/stubs/cmd:$$PATH \

@@ -105,8 +105,11 @@ Public Class IntegrateTests
     <Fact>
     Sub ControlProtocolRules()
         Using form = OpenMainForm()
-            Dim replies = RunRss(form, "1|HELLO", "2|SET|GR|70", "3|SET|OFFSET|200000", "4|SET|GAIN|0,5", "5|SET|SCALE|0.5",
-                                 "6|SET|FREQ|1", "7|GET", "8|RESTORE", "9|BOGUS", "10|HELLO", "11|RESTORE").Item3
+            form.RSS14BitMenuItem.PerformClick()
+            Dim result = RunRss(form, "1|HELLO", "2|SET|GR|70", "3|SET|OFFSET|200000", "4|SET|GAIN|0,5", "5|SET|SCALE|0.5",
+                                 "6|SET|FREQ|1", "7|GET", "8|RESTORE", "9|BOGUS", "10|HELLO", "11|RESTORE")
+            Assert.Contains("|A 16383|", result.Item1)
+            Dim replies = result.Item3
             Assert.Equal("1|OK|CONTROL=1|BRIDGE=SDRPlay2RSS|VERSION=2.0.1", replies(0))
             Assert.Equal("2|OK|ATTEN=59|OFFSET=0|GAIN=0.01|ATTEN_MIN=0|ATTEN_MAX=59", replies(1))
             Assert.Equal("3|ERROR|OFFSET_OUT_OF_RANGE", replies(2))
@@ -185,6 +188,27 @@ Public Class IntegrateTests
                 Assert.InRange(s(128), 400, 1000)
                 Assert.Equal(0, s.OrderBy(Function(v) v).ElementAt(96))
             Next
+        End Using
+    End Sub
+
+    <Fact>
+    Sub PolyphaseFilterBankUsesTheTapsFile()
+        Using form = OpenMainForm()
+            For Each s In RunSps(form, 1000, "filterbank", "True", "filtertapspath", Directory.GetCurrentDirectory()).Item2
+                Assert.Equal(128, Array.IndexOf(s, s.Max()))
+            Next
+            Assert.True(form.PolyphaseFilterBankToolStripMenuItem.Checked)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub MissingTapsFileEndsTheRunWithAMessage()
+        Using form = OpenMainForm()
+            Configure(form, NewFolder(), "intdatasinkbox", "1", "filterbank", "True", "filtertapspath", NewFolder())
+            form.IntegrateButton.PerformClick()
+            Assert.Equal("SDRPlay2RSS.Integrate - System.IO.FileNotFoundException", form.StatusText.Text)
+            Assert.Equal("Integrate", form.IntegrateButton.Text)
+            Assert.True(form.StreamingButton.Enabled)
         End Using
     End Sub
 

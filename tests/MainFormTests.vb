@@ -68,7 +68,8 @@ Public Class DarkModeTests
     <Fact>
     Sub DarkModeStylesOpenAndNewFormsAndIsStored()
         Using form = OpenMainForm()
-            Dim item = form.FileMenuItem.DropDownItems("DarkModeMenuItem")
+            ' The toggle sits in the File menu of the first main form of the process.
+            Dim item = CType(GetType(SDRPlay2RSS).Assembly.GetType("SDRPlay2RSS.DarkTheme").GetField("DarkModeMenuItem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), ToolStripMenuItem)
             Dim dark As Boolean = Not DarkTheme.IsDarkMode
             Assert.Equal(If(dark, "&Dark mode", "&Light mode"), item.Text)
             item.PerformClick()
