@@ -5,7 +5,7 @@ CONFIG ?= Debug
 OUT := src/bin/$(CONFIG)/net48
 TESTOUT := tests/bin/$(CONFIG)/net48
 API := C:\Program Files\SDRplay\API\x86\sdrplay_api.dll
-XUNIT := $(HOME)/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
+XUNIT = $(shell dotnet nuget locals global-packages -l | sed "s/^global-packages: //")xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 
 .PHONY: all build stubs run test start
 all: run
