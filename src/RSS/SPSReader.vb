@@ -46,8 +46,8 @@ Namespace RSS
                 fmt = fmt.Substring(4, fmt.Length - 9)
                 Dim words() As String = fmt.Split({Chr(&HFF), "?"c})
                 ' Each word is a fixed-length key followed by a value. These values replace the
-                ' naxis1 read from the binary header and give the frequencies. CDbl parses with the current
-                ' culture's decimal separator.
+                ' naxis1 read from the binary header and give the frequencies. CDbl parses with the
+                ' current culture's decimal separator.
                 naxis1 = CInt(words(0).Substring(6))
                 s = CDbl(words(1).Substring(4))
                 s2 = CDbl(words(2).Substring(3))
