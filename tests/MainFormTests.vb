@@ -55,6 +55,35 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
+    Sub EveryRunArgumentFormLoadsTheConfigAndAsksForARun()
+        Dim path As String = IO.Path.Combine(NewFolder(), "b.config")
+        Using form = OpenMainForm()
+            form.CenterFrequencyBox.Text = "50"
+            form.saveconfig(path)
+        End Using
+        For Each args In {({"-run", path}), ({"/run", path}), ({"-run:" & path}), ({"-run=" & path}), ({"-run" & path}), ({path})}
+            Using form As New SDRPlay2RSS()
+                CallPrivate(form, "ProcessStartupArguments", New Object() {{"SDRPlay2RSS.exe"}.Concat(args).ToArray()})
+                Assert.True(CBool(GetPrivate(form, "runimmediate")), String.Join(" ", args))
+                Assert.Equal("50", form.CenterFrequencyBox.Text)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Sub ClosingWritesTheConfigTheNextStartLoads()
+        Using form = OpenMainForm()
+            form.IntTimeBox.Text = "0.5"
+            form.Close()
+        End Using
+        Using form As New SDRPlay2RSS()
+            form.Show()
+            Assert.Equal("0.5", form.IntTimeBox.Text)
+            Assert.Equal("Initialized.", form.StatusText.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Sub ControlCommandsWithoutAReceiverAreRefused()
         Using form = OpenMainForm()
             Assert.Equal("5|ERROR|MISSING_COMMAND", CallPrivate(form, "HandleRssControlCommand", "5"))
