@@ -181,6 +181,27 @@ Public Class IntegrateTests
     End Sub
 
     <Fact>
+    Sub BgRefreshTakesANewBackground()
+        Using form = OpenMainForm()
+            Dim refresh As New Timer With {.Interval = 700}
+            AddHandler refresh.Tick, Sub()
+                                         refresh.Stop()
+                                         ' The tone rises by 20 dB, then Bg refresh takes it into the background.
+                                         For i As Integer = 1 To 20
+                                             form.GainDownButton.PerformClick()
+                                         Next
+                                         form.BgRefresh.PerformClick()
+                                     End Sub
+            refresh.Start()
+            Dim spectra = RunSps(form, 2500, "backgroundaverageenable", "True", "backgroundaveragecount", "3").Item2
+            Dim tone = spectra.Select(Function(s) CInt(s(128))).ToList()
+            ' 20 dB at scale 0.01 is about 800 until the new background is complete.
+            Assert.Contains(tone.Skip(3), Function(v) v > 600)
+            Assert.All(tone.Skip(tone.Count - 5), Sub(v) Assert.InRange(v, 0, 150))
+        End Using
+    End Sub
+
+    <Fact>
     Sub LinearScaleGivesPower()
         Using form = OpenMainForm()
             ' The tone's power per channel is 80^2 * 256 = 1.6e6, the noise's 128: scaled by 1e-7 * 4095.
