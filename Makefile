@@ -38,8 +38,10 @@ run: build
 
 test: build
 	$(call runfolder,$(TESTOUT))
-	cd $(TESTOUT) && MONO_REGISTRY_PATH=$$PWD/registry PATH=$(CURDIR)/stubs/cmd:$$PATH \
-		xvfb-run -a -n $$((100 + RANDOM % 800)) mono $(XUNIT) SDRPlay2RSS.Tests.dll -parallel none -noshadow -noappdomain
+	n=$$((100 + RANDOM % 800)); Xvfb :$$n -screen 0 1280x1024x24 -nolisten tcp >/dev/null 2>&1 & xvfb=$$!; \
+	for i in $$(seq 100); do [ -S /tmp/.X11-unix/X$$n ] && xdpyinfo -display :$$n >/dev/null 2>&1 && break; sleep 0.1; done; \
+	cd $(TESTOUT) && DISPLAY=:$$n MONO_REGISTRY_PATH=$$PWD/registry PATH=$(CURDIR)/stubs/cmd:$$PATH \
+		mono $(XUNIT) SDRPlay2RSS.Tests.dll -parallel none -noshadow -noappdomain; status=$$?; kill $$xvfb; exit $$status
 
 start: run
 	cd run && MONO_REGISTRY_PATH=$$PWD/registry PATH=$(CURDIR)/stubs/cmd:$$PATH \

@@ -129,11 +129,9 @@ Partial Public Class SDRPlay
         Dim background As Double() = Nothing, bgcount As Integer = 0
         Dim spectra As Long = 0
         Try
-            StartRun(inttime, 2, tapspath)
-            Dim frames(1)() As Byte, sums(1)() As Double
-            For i As Integer = 0 To 1
-                ReDim frames(i)(framecount * N * 4 - 1), sums(i)(N - 1)
-            Next
+            ' One processing slot: run hands back the spectrum of the frames it was given.
+            StartRun(inttime, 1, tapspath)
+            Dim frames(framecount * N * 4 - 1) As Byte, sum(N - 1) As Double
             If datasink = DataSinkType.RSS Then
                 server = New RSS.RSSServer(ServerPort, channels, SampleRate / N, 0.5 * (ChannelFrequency(recordindexstart) + ChannelFrequency(recordindexend)), 0, RSS.ReceiverType.SingleReceiver, RSSOutputDepth)
                 server.ControlCommandHandler = ControlCommandHandler
@@ -142,65 +140,49 @@ Partial Public Class SDRPlay
                 If stopflag OrElse do_exit Then Return
             End If
             _api3.SetConsumeEnabled(True)
-            Dim calls As Integer = 0, latency As Integer = CInt(spec.Latency)
             Do
-                Dim slot As Integer = calls Mod latency
-                Dim complete As Boolean = True
                 For f As Integer = 0 To framecount - 1
-                    If Not ReadFrame(frames(slot), f, stopflag, retrypause) Then complete = False : Exit For
+                    If Not ReadFrame(frames, f, stopflag, retrypause) Then Exit Do
                 Next
-                Dim ready As Double() = Nothing
-                If complete Then
-                    ready = spec.run(frames(slot), sums(slot))
-                    calls += 1
-                ElseIf calls > 0 Then
-                    ' The last spectrum submitted is still in the pipeline.
-                    spec.waittofinish()
-                    ready = sums((calls - 1) Mod latency)
-                    calls = 0
-                End If
-                If ready IsNot Nothing Then
-                    Dim s As Double() = RecordedChannels(ready)
-                    If bgs Then
-                        If bgcount < backgroundaveragecount Then
-                            If bgcount = 0 Then ReDim background(channels - 1)
-                            For j As Integer = 0 To channels - 1
-                                background(j) += s(j) / backgroundaveragecount
-                            Next
-                            bgcount += 1
-                        Else
-                            For j As Integer = 0 To channels - 1
-                                s(j) -= background(j)
-                            Next
-                        End If
+                Dim s As Double() = RecordedChannels(spec.run(frames, sum))
+                If bgs Then
+                    If bgcount < backgroundaveragecount Then
+                        If bgcount = 0 Then ReDim background(channels - 1)
+                        For j As Integer = 0 To channels - 1
+                            background(j) += s(j) / backgroundaveragecount
+                        Next
+                        bgcount += 1
                     Else
-                        bgcount = 0
+                        For j As Integer = 0 To channels - 1
+                            s(j) -= background(j)
+                        Next
                     End If
-                    spectra += 1
-                    Select Case datasink
-                        Case DataSinkType.RSS
-                            Try
-                                server.spectrum(Offset, RSSScale) = s
-                            Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is Net.Sockets.SocketException
-                                If statuscallback IsNot Nothing Then statuscallback("RSS client disconnected.")
-                                Exit Do
-                            End Try
-                        Case DataSinkType.SPS
-                            If sps Is Nothing Then sps = NewSpsWriter(CInt(recordtime / inttime), channels, False)
-                            sps.spectrum(Offset, RSSScale) = s
-                            If sps.isfull Then WriteSps(sps, obs.data, datapath) : sps = Nothing
-                        Case Else
-                            If sid IsNot Nothing AndAlso Date.UtcNow.Subtract(sidstart).TotalSeconds >= recordtime Then sid.Close() : sid = Nothing
-                            If sid Is Nothing Then
-                                sidstart = Date.UtcNow
-                                sid = New IO.StreamWriter(RSS.RSSBase.datafilename(datapath, sidstart, ".csv"))
-                                sid.WriteLine("# UTC, " & obs.sidstations())
-                            End If
-                            sid.WriteLine(SIDLine(s, obs.sidfreqlist(), obs.sidbg()))
-                    End Select
-                    If statuscallback IsNot Nothing Then statuscallback(sprintf("Integrating ... %d spectra", spectra))
+                Else
+                    bgcount = 0
                 End If
-                If Not complete Then Exit Do
+                spectra += 1
+                Select Case datasink
+                    Case DataSinkType.RSS
+                        Try
+                            server.spectrum(Offset, RSSScale) = s
+                        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is Net.Sockets.SocketException
+                            If statuscallback IsNot Nothing Then statuscallback("RSS client disconnected.")
+                            Exit Do
+                        End Try
+                    Case DataSinkType.SPS
+                        If sps Is Nothing Then sps = NewSpsWriter(CInt(recordtime / inttime), channels, False)
+                        sps.spectrum(Offset, RSSScale) = s
+                        If sps.isfull Then WriteSps(sps, obs.data, datapath) : sps = Nothing
+                    Case Else
+                        If sid IsNot Nothing AndAlso Date.UtcNow.Subtract(sidstart).TotalSeconds >= recordtime Then sid.Close() : sid = Nothing
+                        If sid Is Nothing Then
+                            sidstart = Date.UtcNow
+                            sid = New IO.StreamWriter(RSS.RSSBase.datafilename(datapath, sidstart, ".csv"))
+                            sid.WriteLine("# UTC, " & obs.sidstations())
+                        End If
+                        sid.WriteLine(SIDLine(s, obs.sidfreqlist(), obs.sidbg()))
+                End Select
+                If statuscallback IsNot Nothing Then statuscallback(sprintf("Integrating ... %d spectra", spectra))
             Loop
         Finally
             If sps IsNot Nothing Then WriteSps(sps, obs.data, datapath)
