@@ -16,13 +16,10 @@ Public Class ControlsTests
     ''' <summary>Runs actions once Integrate has started, then stops it.</summary>
     Shared Sub WhileRunning(form As SDRPlay2RSS, actions As Action(Of SDRPlay))
         Configure(form, NewFolder(), "intdatasinkbox", "2")
-        Dim t As New Timer With {.Interval = 500}
-        AddHandler t.Tick, Sub()
-                               t.Stop()
-                               actions(CType(GetPrivate(form, "device"), SDRPlay))
-                               form.IntegrateButton.PerformClick()
-                           End Sub
-        t.Start()
+        WhenRunning(form, 500, Sub()
+                                   actions(CType(GetPrivate(form, "device"), SDRPlay))
+                                   form.IntegrateButton.PerformClick()
+                               End Sub)
         form.IntegrateButton.PerformClick()
     End Sub
 

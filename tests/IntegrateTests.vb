@@ -80,7 +80,7 @@ Public Class IntegrateTests
         Dim port = FreePort()
         Configure(form, NewFolder(), "intdatasinkbox", "0", "serverport", port.ToString())
         Dim client = Task.Run(Function() RssClient(port, commands))
-        Using ClickAfter(form.IntegrateButton, 30000)
+        Using WhenRunning(form, 30000, AddressOf form.IntegrateButton.PerformClick)
             form.IntegrateButton.PerformClick()
         End Using
         Return client.Result
@@ -140,7 +140,7 @@ Public Class IntegrateTests
     Shared Function RunSps(form As SDRPlay2RSS, ms As Integer, ParamArray tagsAndValues As String()) As Tuple(Of RSS.SPSReader, List(Of Short()))
         Dim folder = NewFolder()
         Configure(form, folder, {"intdatasinkbox", "1"}.Concat(tagsAndValues).ToArray())
-        Using ClickAfter(form.IntegrateButton, ms)
+        Using WhenRunning(form, ms, AddressOf form.IntegrateButton.PerformClick)
             form.IntegrateButton.PerformClick()
         End Using
         Dim reader As New RSS.SPSReader(Directory.GetFiles(folder, "*.sps", SearchOption.AllDirectories).Single())
@@ -183,16 +183,13 @@ Public Class IntegrateTests
     <Fact>
     Sub BgRefreshTakesANewBackground()
         Using form = OpenMainForm()
-            Dim refresh As New Timer With {.Interval = 700}
-            AddHandler refresh.Tick, Sub()
-                                         refresh.Stop()
-                                         ' The tone rises by 20 dB, then Bg refresh takes it into the background.
-                                         For i As Integer = 1 To 20
-                                             form.GainDownButton.PerformClick()
-                                         Next
-                                         form.BgRefresh.PerformClick()
-                                     End Sub
-            refresh.Start()
+            ' The tone rises by 20 dB, then Bg refresh takes it into the background.
+            WhenRunning(form, 700, Sub()
+                                       For i As Integer = 1 To 20
+                                           form.GainDownButton.PerformClick()
+                                       Next
+                                       form.BgRefresh.PerformClick()
+                                   End Sub)
             Dim spectra = RunSps(form, 2500, "backgroundaverageenable", "True", "backgroundaveragecount", "3").Item2
             Dim tone = spectra.Select(Function(s) CInt(s(128))).ToList()
             ' 20 dB at scale 0.01 is about 800 until the new background is complete.
@@ -239,7 +236,7 @@ Public Class IntegrateTests
         Using form = OpenMainForm()
             Dim folder = NewFolder()
             Configure(form, folder, "intdatasinkbox", "2", "centerfrequency", "1", "recordrange", "2")
-            ClickAfter(form.IntegrateButton, 1500)
+            WhenRunning(form, 1500, AddressOf form.IntegrateButton.PerformClick)
             form.IntegrateButton.PerformClick()
             Dim files = Directory.GetFiles(folder, "*.csv", SearchOption.AllDirectories)
             Assert.Single(files)

@@ -14,7 +14,7 @@ Public Class StreamTests
 
     Shared Function Run(form As SDRPlay2RSS, folder As String, ms As Integer, ParamArray tagsAndValues As String()) As String()
         Configure(form, folder, {"streamingrecordtime", "0.05"}.Concat(tagsAndValues).ToArray())
-        Using ClickAfter(form.StreamingButton, ms)
+        Using WhenRunning(form, ms, AddressOf form.StreamingButton.PerformClick)
             form.StreamingButton.PerformClick()
         End Using
         Dim files = Directory.GetFiles(folder, "*.*", SearchOption.AllDirectories).Where(Function(f) Not f.EndsWith(".config")).ToArray()
@@ -59,15 +59,12 @@ Public Class StreamTests
         Using form = OpenMainForm()
             Dim folder = NewFolder()
             Dim before As Integer = -1
-            Dim lower As New Timer With {.Interval = 800}
-            AddHandler lower.Tick, Sub()
-                                       lower.Stop()
+            WhenRunning(form, 800, Sub()
                                        before = Directory.GetFiles(folder, "*.sps", SearchOption.AllDirectories).Length
                                        For i As Integer = 1 To 40
                                            form.GainDownButton.PerformClick()
                                        Next
-                                   End Sub
-            lower.Start()
+                                   End Sub)
             Dim files = Run(form, folder, 2000, "strdatasinkbox", "0", "gainreduction", "59", "trigthreshold", "10")
             Assert.Equal(0, before)
             Assert.Single(files)

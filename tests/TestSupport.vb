@@ -42,12 +42,19 @@ Module TestSupport
         form.loadconfig(config)
     End Sub
 
-    ''' <summary>Clicks the button after ms milliseconds, as a user does during a run.</summary>
-    Function ClickAfter(button As Button, ms As Integer) As Timer
-        Dim t As New Timer With {.Interval = ms}
+    ''' <summary>
+    ''' Does action ms milliseconds after the form's run has opened the receiver, as a user does
+    ''' during a run; the timer stops once it has acted.
+    ''' </summary>
+    Function WhenRunning(form As SDRPlay2RSS, ms As Integer, action As Action) As Timer
+        Dim started As Date = Nothing
+        Dim t As New Timer With {.Interval = 20}
         AddHandler t.Tick, Sub()
+                               If GetPrivate(form, "device") Is Nothing Then Return
+                               If started = Nothing Then started = Now
+                               If Now.Subtract(started).TotalMilliseconds < ms Then Return
                                t.Stop()
-                               button.PerformClick()
+                               action()
                            End Sub
         t.Start()
         Return t
