@@ -294,7 +294,9 @@ Partial Public Class SDRPlay
                         If recorded >= duration Then raw.Close() : raw = Nothing : records += 1 : circbufTriggerFlag = False
                     End If
                 End If
-                status.Text = sprintf("Streaming ... %d records%s", records, If(TrigThreshold > 0 AndAlso Not triggered, ", waiting for trigger", ""))
+                ' Set only when it changes: setting a label's text for every frame would lay out the strip each time.
+                Dim text As String = sprintf("Streaming ... %d records%s", records, If(TrigThreshold > 0 AndAlso Not triggered, ", waiting for trigger", ""))
+                If status.Text <> text Then status.Text = text
             Loop
         Finally
             If sps IsNot Nothing AndAlso recorded > 0 Then WriteSps(sps, obsdata, datapath)
