@@ -250,17 +250,18 @@ Partial Public Class SDRPlay
                 Dim duration As Long = Math.Max(1, StreamingDuration)
                 Dim triggered As Boolean = TrigThreshold <= 0 OrElse circbufTriggerFlag
                 Dim s As Double() = Nothing
-                If datasink = DataSinkType.SPS OrElse Not triggered Then
+                If datasink = DataSinkType.SPS OrElse TrigThreshold > 0 Then
                     spec.run(frame, power)
                     s = RecordedChannels(power)
                 End If
-                If Not triggered Then
+                ' Every frame joins the history, recorded or not, so a frame is compared with the frames just before it.
+                If TrigThreshold > 0 Then
                     Dim mean As Double = 0
                     For j As Integer = recordindexstart To recordindexend
                         mean += power((j + N \ 2) Mod N) / channels
                     Next
                     If history.Count >= Math.Max(1, backgroundaveragecount) Then
-                        triggered = RSS.RSSBase.dB(CSng(mean / history.Average())) > TrigThreshold
+                        If Not triggered Then triggered = RSS.RSSBase.dB(CSng(mean / history.Average())) > TrigThreshold
                         history.Dequeue()
                     End If
                     history.Enqueue(mean)
@@ -274,13 +275,12 @@ Partial Public Class SDRPlay
                     If recorded >= duration - pretrigger Then
                         If sps.circular Then sps.dateobs = Date.UtcNow.AddSeconds(-duration * N / SampleRate)
                         WriteSps(sps, obsdata, datapath)
-                        sps = Nothing : records += 1 : circbufTriggerFlag = False
+                        ' A trigger record keeps its writer, which goes on holding the latest frames for the next record.
+                        If Not sps.circular Then sps = Nothing
+                        recorded = 0 : records += 1 : circbufTriggerFlag = False
                     End If
                 Else
-                    If Not triggered Then
-                        pre.Enqueue(CType(frame.Clone(), Byte()))
-                        If pre.Count > pretrigger Then pre.Dequeue()
-                    Else
+                    If triggered Then
                         If raw Is Nothing Then
                             raw = New IO.FileStream(RSS.RSSBase.datafilename(datapath, Date.UtcNow, ".iq"), IO.FileMode.Create)
                             recorded = pre.Count
@@ -293,6 +293,8 @@ Partial Public Class SDRPlay
                         recorded += 1
                         If recorded >= duration Then raw.Close() : raw = Nothing : records += 1 : circbufTriggerFlag = False
                     End If
+                    If pretrigger > 0 Then pre.Enqueue(CType(frame.Clone(), Byte()))
+                    If pre.Count > pretrigger Then pre.Dequeue()
                 End If
                 ' Set only when it changes: setting a label's text for every frame would lay out the strip each time.
                 Dim text As String = sprintf("Streaming ... %d records%s", records, If(TrigThreshold > 0 AndAlso Not triggered, ", waiting for trigger", ""))

@@ -54,29 +54,46 @@ Public Class StreamTests
         End Using
     End Sub
 
-    <Fact>
-    Sub TriggerHoldsRecordingUntilTheSignalRises()
+    ''' <summary>
+    ''' One D click raises the tone, which rules the recorded range's mean, by 1 dB in one step:
+    ''' nothing is written before it, and it starts one record, half of it before the rise, in
+    ''' either sink. The receiver starts at gain reduction 40, so the run begins with no step.
+    ''' </summary>
+    <Theory>
+    <InlineData("0")>
+    <InlineData("1")>
+    Sub TriggerRecordsOnceWhenTheSignalRises(sink As String)
         Using form = OpenMainForm()
             Dim folder = NewFolder()
             Dim before As Integer = -1
             WhenRunning(form, 800, Sub()
-                                       before = Directory.GetFiles(folder, "*.sps", SearchOption.AllDirectories).Length
-                                       For i As Integer = 1 To 40
-                                           form.GainDownButton.PerformClick()
-                                       Next
+                                       before = Directory.GetFiles(folder, "*.*", SearchOption.AllDirectories).Count(Function(f) Not f.EndsWith(".config"))
+                                       form.GainDownButton.PerformClick()
                                    End Sub)
-            Dim files = Run(form, folder, 2000, "strdatasinkbox", "0", "gainreduction", "59", "trigthreshold", "10")
+            Dim files = Run(form, folder, 2000, "strdatasinkbox", sink, "gainreduction", "40", "trigthreshold", "0.5")
             Assert.Equal(0, before)
             Assert.Single(files)
-            Dim reader As New RSS.SPSReader(files(0))
-            Assert.Equal(Frames, reader.naxis1)
-            Dim levels As New List(Of Integer)
-            For n As Integer = 1 To Frames
-                levels.Add(reader.spectrum()(128))
-            Next
-            reader.close()
-            ' The record holds the onset: the tone rises within it.
-            Assert.True(levels.Take(50).Average() + 100 < levels.Skip(Frames - 50).Average())
+            ' The tone's level in dB, frame by frame.
+            Dim levels As New List(Of Double)
+            If sink = "0" Then
+                Dim reader As New RSS.SPSReader(files(0))
+                For n As Integer = 1 To reader.naxis1
+                    levels.Add(reader.spectrum()(128) / (0.01 * 4095))
+                Next
+                reader.close()
+            Else
+                Dim raw = File.ReadAllBytes(files(0))
+                Dim frame(1023) As Byte, power(255) As Double
+                Dim spec As New SpectralProcessing(256, 1, 1.0)
+                For n As Integer = 0 To raw.Length \ 1024 - 1
+                    Array.Copy(raw, n * 1024, frame, 0, 1024)
+                    spec.run(frame, power)
+                    levels.Add(10 * Math.Log10(power(32)))
+                Next
+                spec.close()
+            End If
+            Assert.Equal(Frames, levels.Count)
+            Assert.InRange(levels.Skip(Frames - 50).Average() - levels.Take(50).Average(), 0.7, 1.3)
         End Using
     End Sub
 End Class
