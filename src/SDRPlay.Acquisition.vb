@@ -106,7 +106,11 @@ Partial Public Class SDRPlay
 
     Private Sub WriteSps(w As RSS.SPSWriter, obsdata As ObservatoryData.observatory, datapath As String)
         w.dateend = Date.UtcNow
-        w.export(obsdata, RSS.RSSBase.datafilename(datapath, w.dateobs))
+        Try
+            w.export(obsdata, RSS.RSSBase.datafilename(datapath, w.dateobs))
+        Finally
+            w.close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -184,8 +188,9 @@ Partial Public Class SDRPlay
                 End Select
                 If statuscallback IsNot Nothing Then statuscallback(sprintf("Integrating ... %d spectra", spectra))
             Loop
-        Finally
+            ' Written here, not in Finally: a record whose write failed is not written again, and the first error stands.
             If sps IsNot Nothing Then WriteSps(sps, obs.data, datapath)
+        Finally
             If sid IsNot Nothing Then sid.Close()
             If server IsNot Nothing Then server.stopAll()
             EndRun()
@@ -300,8 +305,8 @@ Partial Public Class SDRPlay
                 Dim text As String = sprintf("Streaming ... %d records%s", records, If(TrigThreshold > 0 AndAlso Not triggered, ", waiting for trigger", ""))
                 If status.Text <> text Then status.Text = text
             Loop
-        Finally
             If sps IsNot Nothing AndAlso recorded > 0 Then WriteSps(sps, obsdata, datapath)
+        Finally
             If raw IsNot Nothing Then raw.Close()
             EndRun()
         End Try

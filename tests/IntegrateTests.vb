@@ -231,6 +231,18 @@ Public Class IntegrateTests
     End Sub
 
     <Fact>
+    Sub ARunThatFailsToWriteItsRecordLeavesTheReceiverFreeForTheNext()
+        Using form = OpenMainForm()
+            Configure(form, NewFolder(), "intdatasinkbox", "1", "integraterecordtime", "0.1")
+            ' No observatory defined: the first full record's header cannot be written.
+            CType(GetPrivate(form, "obs"), ObservatoryData).data = New ObservatoryData.observatory()
+            form.IntegrateButton.PerformClick()
+            Assert.Equal("SDRPlay2RSS.Integrate - System.NullReferenceException", form.StatusText.Text)
+            Assert.NotEmpty(RunSps(form, 1000, "integraterecordtime", "10").Item2)
+        End Using
+    End Sub
+
+    <Fact>
     Sub IntegrateWritesSidLinesForTheChosenStations()
         Environment.SetEnvironmentVariable("SDRPLAY_STUB_TONE_HZ", "60000")
         Using form = OpenMainForm()
