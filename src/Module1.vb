@@ -174,12 +174,13 @@ Module Module1
 
             cc = a
         Next
+        If cc = c Then FilePut(fnum2, l)
 
         FileClose(fnum1, fnum2)
         ' The original is deleted only after both files are closed, and then the temporary file
         ' takes its name.
         My.Computer.FileSystem.DeleteFile(filename)
-        My.Computer.FileSystem.RenameFile("cx.txt", filename)
+        My.Computer.FileSystem.MoveFile("cx.txt", filename)
     End Sub
 
     ''' <summary>
@@ -247,20 +248,20 @@ Module Module1
     ''' the text from "?" on is dropped.
     ''' </summary>
     Function StringTemplate(ByVal temp As String, ParamArray i As Integer()) As String
-        Dim temparray As String() = temp.Split({"%1""".ToString}, StringSplitOptions.RemoveEmptyEntries)
+        Dim temparray As String() = temp.Split({"%1""".ToString}, StringSplitOptions.None)
         Dim temparray2 As String() = temparray(1).Split(""""c)
         Return temparray(0) & i(0).ToString(temparray2(0).ToString) & temparray2(1).Split("?"c)(0).ToString
     End Function
 
     ''' <summary>
-    ''' Reads the "?from:to" suffix of a template. For example, "x?1:5" gives {1, 5}. With no "?" it
-    ''' returns an empty array, and Val turns non-numeric limits into 0.
+    ''' Reads the "?from:to" suffix of a template. For example, "x?1:5" gives {1, 5}. With no "?" or
+    ''' no ":" it returns an empty array, and Val turns non-numeric limits into 0.
     ''' </summary>
     Function StringIterationLimits(ByVal temp As String) As Integer()
         Dim templimitstring As String() = temp.Split("?"c)
         If templimitstring.GetLength(0) > 1 Then
             templimitstring = templimitstring(1).Split(":"c)
-            If templimitstring.GetLength(0) > 0 Then
+            If templimitstring.GetLength(0) > 1 Then
                 Return {CInt(Val(templimitstring(0))), CInt(Val(templimitstring(1)))}
             End If
             Return {}
@@ -274,6 +275,7 @@ Module Module1
     ''' </summary>
     Function InsertEnvironmentVariable(ByVal s As String) As String
         Dim v As String
+        If s.IndexOf("%") = s.LastIndexOf("%") Then Return s
         v = StringBounded(s, "%", "%", False)
         If v <> "" Then
             Return StringReplace(s, "%" & v & "%", Environ(v))
@@ -416,7 +418,7 @@ Module Module1
                 End If
                 If cleanstr <> "" Then slen = Int(CDbl(cleanstr))
                 ' A forced "+" takes one place of the width, so "%+5d" stays 5 characters wide.
-                If positive Then slen = slen - 1
+                If positive AndAlso padchar = "0"c Then slen = slen - 1
                 If cleanstr.Contains(".") Then
                     places = CInt(cleanstr.Substring(cleanstr.IndexOf("."c) + 1))
                 End If
@@ -433,7 +435,7 @@ Module Module1
                 Case "H"c, "X"c, "h"c, "x"c
                     leadintext = Hex(CLng(values(intcnter - 1)))
                     If (formatter = "x"c OrElse formatter = "h"c) Then leadintext = leadintext.ToLower
-                    If args.Contains("#") Then
+                    If args IsNot Nothing AndAlso args.Contains("#") Then
                         Select Case formatter
                             Case "X"c, "x"c
                                 zflag = "0x"
@@ -450,7 +452,7 @@ Module Module1
                     If args Is Nothing Then
                         leadintext = Math.Abs(CDbl(values(intcnter - 1))).ToString("0.000000")
                     Else
-                        Dim f As String = "0."
+                        Dim f As String = If(places < 0, "0.000000", "0.")
                         If places > 0 Then
                             Dim PlaceZeros As Integer = CInt(args.Substring(args.IndexOf("."c) + 1))
                             f &= Space(places).Replace(" "c, "0"c)
@@ -466,7 +468,7 @@ Module Module1
             leadintext = zflag & leadintext
 
             ' Apply Sign (but not if the value type is String!!)
-            If (pc_posn > 0) AndAlso (values(intcnter - 1).GetType.Name <> "String") Then
+            If (pc_posn > 0 OrElse formatter <> "s"c) AndAlso (values(intcnter - 1).GetType.Name <> "String") Then
                 If values(intcnter - 1) < 0 Then
                     leadintext = "-" & leadintext
                 ElseIf positive AndAlso (CDbl(values(intcnter - 1)) >= 0) Then

@@ -7,6 +7,9 @@ Public Class Module1Tests
         Assert.Equal("0x1f and 17", sprintf("%#x and %o", 31, 15))
         Assert.Equal("a  b", sprintf("%s\tb", "a ").Replace(vbTab, " "))
         Assert.Equal("no field", sprintf("no field", 1))
+        ' Plain fields: the sign of a negative number, hex, and six places for a width alone.
+        Assert.Equal("-5 1f", sprintf("%d %x", -5, 31))
+        Assert.Equal("    2.500000", sprintf("%12f", 2.5))
     End Sub
 
     <Fact>
@@ -32,7 +35,16 @@ Public Class Module1Tests
         Assert.Equal("c", LastSlash("a/b/c"))
         Assert.Equal("frame0012.png", CFormatting("frame%04d.png", 12))
         Assert.Equal("img007.png", StringTemplate("img%1""000"".png?1:5", 7))
+        Assert.Equal("07.png", StringTemplate("%1""00"".png", 7))
         Assert.Equal({1, 5}, StringIterationLimits("img%1""000"".png?1:5"))
         Assert.Equal("mid", StringBounded("[mid] rest", "[", "]", False))
+    End Sub
+
+    <Fact>
+    Sub U2DRewritesAFileNamedWithItsFolder()
+        Dim file As String = IO.Path.Combine(NewFolder(), "a.txt")
+        IO.File.WriteAllText(file, "a" & vbLf & "b" & vbCrLf & "c")
+        U2D(file)
+        Assert.Equal("a" & vbCrLf & "b" & vbCrLf & "c", IO.File.ReadAllText(file))
     End Sub
 End Class
