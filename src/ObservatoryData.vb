@@ -102,7 +102,7 @@ Public Class ObservatoryData
                 SIDTransmittersListBox.SelectedIndices.Clear()
                 ' Indices are read back in the comma-joined form written by saveconfig, for
                 ' example "8,28" for NWC and MSF.
-                Dim tmp As String() = XMLTag(s, "sidtransmitters", False).Split(",")
+                Dim tmp As String() = XMLTag(s, "sidtransmitters", False).Split({","c}, StringSplitOptions.RemoveEmptyEntries)
                 For Each i As String In tmp
                     ' All these steps share one Try. An index that does not convert or is out of
                     ' range ends the block, leaving any later indices, sidspan and sidbg as they
@@ -207,9 +207,9 @@ Public Class ObservatoryData
     End Sub
     Public Sub ObservatoryData_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Me.Visible = False
-        ' Closing is cancelled so the form is only hidden and can be shown again. e is Nothing
-        ' when this is called directly.
-        If e IsNot Nothing Then e.Cancel = True
+        ' A user's close is cancelled so the form is only hidden and can be shown again. e is
+        ' Nothing when this is called directly.
+        If e IsNot Nothing AndAlso e.CloseReason = CloseReason.UserClosing Then e.Cancel = True
         ds()
         Dim fn As String = "ObservatoryLast.obs"
         If Not String.IsNullOrEmpty(path) Then
@@ -237,7 +237,7 @@ Public Class ObservatoryData
     Public Sub updateinfo()
         Show()
         ' Blocks the caller until the form is hidden by Exit or close, pumping messages meanwhile.
-        While Me.Visible = False
+        While Me.Visible
             System.Threading.Thread.Sleep(300)
             Application.DoEvents()
         End While
