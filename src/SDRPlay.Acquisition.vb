@@ -106,11 +106,7 @@ Partial Public Class SDRPlay
 
     Private Sub WriteSps(w As RSS.SPSWriter, obsdata As ObservatoryData.observatory, datapath As String)
         w.dateend = Date.UtcNow
-        Try
-            w.export(obsdata, RSS.RSSBase.datafilename(datapath, w.dateobs))
-        Finally
-            w.close()
-        End Try
+        w.export(obsdata, RSS.RSSBase.datafilename(datapath, w.dateobs))
     End Sub
 
     ''' <summary>

@@ -51,6 +51,7 @@ Public Class SpsTests
         Assert.InRange(Math.Abs(reader.dateobs.Subtract(Start).TotalSeconds), 0, 1)
         Assert.InRange(Math.Abs(reader.dateend.Subtract(Start.AddMinutes(3)).TotalSeconds), 0, 1)
         AssertSpectra(spectra, ReadAll(reader))
+        Assert.Equal("20261215T120000.sps", New RSS.SPSWriter(1, 4, False).standardfilename(Start))
     End Sub
 
     <Fact>
@@ -64,6 +65,20 @@ Public Class SpsTests
         Assert.InRange(Math.Abs(reader.dateobs.Subtract(Start).TotalSeconds), 0, 1)
         Assert.InRange(Math.Abs(reader.dateend.Subtract(Start.AddMinutes(3)).TotalSeconds), 0, 1)
         AssertSpectra({New Short() {1, 2, 3, 4}, New Short() {5, 6, 7, 8}, New Short() {9, 10, 11, 12}}, ReadAll(reader))
+    End Sub
+
+    <Fact>
+    Sub MergeWithTheFileDialogCancelledIsEmpty()
+        Using t As New Timer With {.Interval = 200}
+            AddHandler t.Tick, Sub()
+                                   For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                       f.Close()
+                                   Next
+                               End Sub
+            t.Start()
+            Dim merge As New RSS.SPSMerge()
+            Assert.Null(GetPrivate(merge, "writer"))
+        End Using
     End Sub
 
     <Fact>

@@ -101,7 +101,8 @@ Namespace RSS
     Public Class SPSMerge
         Dim writer As SPSWriter
         ''' <summary>
-        ''' With no names given, the files are chosen in a dialog.
+        ''' With no names given, the files are chosen in a dialog; a cancelled dialog leaves the merge
+        ''' empty.
         ''' </summary>
         Sub New(ParamArray filenames() As String)
             If UBound(filenames) < 0 Then
@@ -111,7 +112,7 @@ Namespace RSS
                     .Filter = "RSS files|*.sps"
                     .Title = "Load configuration"
                     .Multiselect = True
-                    .ShowDialog()
+                    If .ShowDialog() <> DialogResult.OK Then Return
                     filenames = .FileNames
                 End With
             End If

@@ -76,7 +76,7 @@ Public Class SPSWriter
 
   Public Shadows Function standardfilename(t As DateTime, Optional path As String = Nothing) As Object
     Dim name As String
-    name = DateTime.FromFileTimeUtc(t.Ticks).ToString(fileformat) & ext
+    name = t.ToString(fileformat) & ext
     If Not String.IsNullOrEmpty(path) Then
       name = My.Computer.FileSystem.CombinePath(path, name)
     End If
@@ -174,9 +174,12 @@ Public Class SPSWriter
 
   Public Overloads Sub export(obs As ObservatoryData.observatory, Optional filename As String = Nothing, Optional ByVal path As String = Nothing)
     OpenFile(filename, path)
-    WriteHeader(obs)
-    WriteData()
-    close()
+    Try
+      WriteHeader(obs)
+      WriteData()
+    Finally
+      close()
+    End Try
   End Sub
 
 
