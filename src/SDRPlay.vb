@@ -184,23 +184,8 @@ Partial Public Class SDRPlay
         GainMap = GainMapSettings.newset
         LNA = EnableDisable.disable
 
-        Dim samplerateMin As Double
-        Dim samplerateMax As Double
-        ' The allowed range is 1 to 12 MHz when hwver is 1 or &HFF, otherwise 2 to 10 MHz.
-        If hwver = 1 Or hwver = &HFF Then
-            samplerateMin = 1000000.0
-            samplerateMax = 12000000.0
-        Else
-            samplerateMin = 2000000.0
-            samplerateMax = 10000000.0
-        End If
-        If samplerateval < samplerateMin OrElse samplerateval > samplerateMax Then
-            Throw New ArgumentException(
-                    sprintf("SDRPlay.constructor - sample rate is out of range: %4.1f MHz (%4.1f MHz < fs < %4.1f MHz)", samplerateval / MHz, samplerateMin / MHz, samplerateMax / MHz))
-        End If
-
         ' rfBW is in kHz, so 1000 converts it to Hz. BW_8_000 needs at least 8 MHz sample rate.
-        ' Both checks throw before Start, so the device is never started with these settings.
+        ' This check throws before Start, so the device is never started with these settings.
         If bw * 1000.0 > SampleRate Then
             Throw New ArgumentException("SDRPlay.constructor - bandwidth > sample rate")
         End If
@@ -218,6 +203,23 @@ Partial Public Class SDRPlay
             ' Both values are known only after Start, so they must be read after it.
             samplesperpacket = _api3.SamplesPerPacket
             hwver = CByte(_api3.HwVersion)
+        End If
+
+        Dim samplerateMin As Double
+        Dim samplerateMax As Double
+        ' The allowed range is 1 to 12 MHz when hwver is 1 or &HFF, otherwise 2 to 10 MHz. hwver
+        ' is known only once Start has selected the device, which is stopped again on a bad rate.
+        If hwver = 1 Or hwver = &HFF Then
+            samplerateMin = 1000000.0
+            samplerateMax = 12000000.0
+        Else
+            samplerateMin = 2000000.0
+            samplerateMax = 10000000.0
+        End If
+        If samplerateval < samplerateMin OrElse samplerateval > samplerateMax Then
+            SafeShutdown("sample rate out of range")
+            Throw New ArgumentException(
+                    sprintf("SDRPlay.constructor - sample rate is out of range: %4.1f MHz (%4.1f MHz < fs < %4.1f MHz)", samplerateval / MHz, samplerateMin / MHz, samplerateMax / MHz))
         End If
     End Sub
 
@@ -290,7 +292,7 @@ Partial Public Class SDRPlay
             ' Apply to API v3 if supported
             If _useApi3 AndAlso _api3 IsNot Nothing AndAlso _api3.IsStreaming Then
                 ' Reads True only when True was requested and the adapter reports success.
-                biasTEnabled = value AndAlso _api3.SetBiasT(value)
+                biasTEnabled = _api3.SetBiasT(value) AndAlso value
                 Return
             End If
             ' When not streaming, the value is only stored and is not sent to the device.

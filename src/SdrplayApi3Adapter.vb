@@ -430,6 +430,7 @@ Partial Public Class SdrplayApi3Adapter
         ' open API session
         Dim rc = _Open()
         If rc <> sdrplay_api_ErrT.sdrplay_api_Success Then
+            FreeLibrary(_hMod) : _hMod = IntPtr.Zero
             Throw New ApplicationException("sdrplay_api_Open failed: " & rc.ToString())
         End If
 
@@ -443,7 +444,7 @@ Partial Public Class SdrplayApi3Adapter
         If Not _opened Then Return
 
         Try
-            If _streaming Then Debugger.Break()
+            If _streaming Then _Uninit(_device.dev)
             ' ReleaseDevice errors are swallowed so Close is still attempted. A Close failure does
             ' throw, but the Finally still resets the flags and unloads the library.
             If _device.dev <> IntPtr.Zero Then
@@ -483,10 +484,11 @@ Partial Public Class SdrplayApi3Adapter
         If _streaming Then Exit Sub
 
         If Not _opened Then
-            OpenApi("C:\Program Files\SDRplay\API\x86\sdrplay_api.dll")
+            OpenApi()
         End If
 
         Try
+            If disableHeartbeat Then Must(_DisableHeartbeat(), "DisableHeartbeat")
             _chosenTuner = tuner
             ' Drops packets left over from a previous session before a new device is selected.
             ClearQueues()

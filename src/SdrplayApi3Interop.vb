@@ -339,7 +339,7 @@ Public Module SdrplayApi3Interop
     ''' <returns>Pointer to the ErrorInfoT structure. Returns NULL if an error with type
     ''' sdrplay_api_ErrorT of a specific device does not exist or is invalid.</returns>
     <UnmanagedFunctionPointer(CallingConvention.Cdecl)>
-    Public Delegate Function sdrplay_api_GetLastErrorByType_t(ByRef device As sdrplay_api_DeviceT, errType As Integer, ByRef timeStamp As ULong) As Integer  'ByRef sdrplay_api_ErrorInfoT
+    Public Delegate Function sdrplay_api_GetLastErrorByType_t(ByRef device As sdrplay_api_DeviceT, errType As Integer, ByRef timeStamp As ULong) As IntPtr  'ByRef sdrplay_api_ErrorInfoT
 
     ''' ****************************************************************************************************
     ''' Stream callback function pointer prototype for Tuner A and B

@@ -110,9 +110,33 @@ Public Class ReceiverTests
             device.BiasT = True
             Assert.True(device.BiasT)
             Assert.Equal(1, CInt(Channel(device).rsp2TunerParams.biasTEnable))
+            device.BiasT = False
+            Assert.False(device.BiasT)
+            Assert.Equal(0, CInt(Channel(device).rsp2TunerParams.biasTEnable))
         Finally
             device.SafeShutdown("test")
         End Try
+    End Sub
+
+    <Fact>
+    Sub SampleRateRangeFollowsTheModel()
+        ' 1.5 MHz suits an RSP1A (255); an RSP2 refuses it and frees the receiver again.
+        Dim open = Function() New SDRPlay(27000000.0, SDRPlay.mir_sdr_Bw_MHzT.mir_sdr_BW_0_600, 1500000.0, 256,
+                                          SDRPlay.mir_sdr_RSPII_AntennaSelectT.mir_sdr_RSPII_ANTENNA_A)
+        open().SafeShutdown("test")
+        Environment.SetEnvironmentVariable("SDRPLAY_STUB_HWVER", "2")
+        Assert.Throws(Of ArgumentException)(Sub() open())
+        OpenReceiver().SafeShutdown("test")
+    End Sub
+
+    <Fact>
+    Sub AdapterUsesItsOwnLibraryAndCloseStopsTheStream()
+        Dim api As New Adapter("x64/sdrplay_api.dll")
+        For i As Integer = 1 To 2
+            api.Start(2000000.0, 27000000.0, Adapter.sdrplay_api_Bw_MHzT.sdrplay_api_BW_1_536, Adapter.sdrplay_api_If_kHzT.sdrplay_api_IF_Zero, 40)
+            Assert.Equal("x64/sdrplay_api.dll", api.DllPath)
+            api.CloseApi()
+        Next
     End Sub
 
     <Fact>

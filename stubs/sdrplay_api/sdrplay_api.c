@@ -72,8 +72,8 @@ int sdrplay_api_LockDeviceApi(void) { return Success; }
 int sdrplay_api_UnlockDeviceApi(void) { return Success; }
 int sdrplay_api_DisableHeartbeat(void) { return Success; }
 ErrorInfoT *sdrplay_api_GetLastError(DeviceT *device) { (void)device; return &lastError; }
-int sdrplay_api_GetLastErrorByType(DeviceT *device, int type, uint64_t *time) {
-    (void)device; (void)type; if (time) *time = 0; return Success;
+ErrorInfoT *sdrplay_api_GetLastErrorByType(DeviceT *device, int type, uint64_t *time) {
+    (void)device; (void)type; if (time) *time = 0; return &lastError;
 }
 
 int sdrplay_api_GetDevices(DeviceT *devices, uint32_t *numDevs, uint32_t maxDevs) {
