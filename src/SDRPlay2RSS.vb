@@ -275,6 +275,7 @@ Public Class SDRPlay2RSS
             StreamingButton.BackColor = bgcolor
             IntegrateButton.Enabled = True
             IntTimeBox.Enabled = True
+            If device IsNot Nothing Then device.SafeShutdown("Streaming failed")
             device = Nothing
             BiasTCheckBox.Enabled = True
             UpdateReceiverMenus()
@@ -449,6 +450,7 @@ Public Class SDRPlay2RSS
                 Catch signalException As Exception
                     statustextcallback(Me.GetType.Name + ".Integrate - " + signalException.GetType.ToString)
                     SDRPlay.log(signalException, "SDRPlay2RSS.log")
+                    Throw
                 End Try
                 If bwidth / kHz > samplerate / MHz Then
                     StatusText.Text = sprintf("%s.Integrate - rf passband (%4.2f MHz) > sample rate (%4.2f MHz)", Me.GetType.Name, bwidth / kHz, samplerate / MHz)
@@ -537,6 +539,12 @@ Public Class SDRPlay2RSS
         Catch signalException As Exception
             statustextcallback("SDRplay API 3 - " + signalException.Message)
             SDRPlay.log(signalException, "SDRPlay2RSS.log")
+            ' A start that failed outside the handlers above frees the receiver and the buttons.
+            If device IsNot Nothing Then device.SafeShutdown("Integrate failed")
+            device = Nothing
+            IntegrateButton.BackColor = bgcolor
+            StreamingButton.Enabled = True
+            integratebusy = False
         End Try
     End Sub
 
@@ -685,7 +693,7 @@ Public Class SDRPlay2RSS
                 filename = openFileDialog.FileName
             End If
             If Not String.IsNullOrEmpty(filename) AndAlso My.Computer.FileSystem.FileExists(filename) Then
-                x = My.Computer.FileSystem.ReadAllText(filename, System.Text.Encoding.ASCII)
+                x = My.Computer.FileSystem.ReadAllText(filename, System.Text.Encoding.UTF8)
                 ' Each tag is read in its own Try. A missing or malformed tag keeps the current
                 ' value instead of aborting the load.
                 Try
@@ -721,6 +729,7 @@ Public Class SDRPlay2RSS
                     ' on.
                     PolyphaseFilterBankToolStripMenuItem.Checked = Not CBool(XMLTag(x, "filterbank", False))
                 Catch ex As Exception
+                    PolyphaseFilterBankToolStripMenuItem.Checked = Not PolyphaseFilterBankToolStripMenuItem.Checked
                 End Try
                 PolyphaseFilterBankToolStripMenuItem_Click(Nothing, Nothing)
                 ' the above command turns false from true
@@ -956,8 +965,8 @@ Public Class SDRPlay2RSS
             config = config & XMLEnclose(CStr(SIDRetriesBox.SelectedIndex), "sidretries") & vbNewLine
 
 
-            ' Uses the same ASCII encoding that loadconfig reads with.
-            My.Computer.FileSystem.WriteAllText(filename, config, False, System.Text.Encoding.ASCII)
+            ' Uses the same UTF-8 encoding that loadconfig reads with.
+            My.Computer.FileSystem.WriteAllText(filename, config, False, System.Text.Encoding.UTF8)
             StatusText.Text = "Configuation saved."
             Text = sprintf("%s - %s", "SDRPlay2RSS API 3  ", My.Computer.FileSystem.GetName(filename))
             Return filename
@@ -998,7 +1007,7 @@ Public Class SDRPlay2RSS
             ' With Link on, the output level is compensated for the step. In log scale the offset
             ' shifts by 1. In linear scale RSSScale is multiplied by 1.259 and the offset divided
             ' by it, so a scale of 1.000 becomes 1.259.
-            If GRLinkCheckBox.Checked Then
+            If GRLinkCheckBox.Checked AndAlso device.GainReduction < 59 Then
                 If LogScaleMenuItem.Checked Then
                     device.Offset += 1
                 Else

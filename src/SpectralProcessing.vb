@@ -125,7 +125,7 @@ Public Class SpectralProcessing
     Public Function LoadFilterTaps(filename As String, k As Integer, N As Integer) As Double()()
         Dim s() As String
         s = My.Computer.FileSystem.ReadAllText(filename, System.Text.Encoding.ASCII).Split(vbLf)
-        If s.Length - 17 < 4 * N Then Throw New ArgumentException(sprintf("%s.process - incorrect number %d of taps found in the filter file %s; %d expected.", Me.GetType.Name, s.Length - 17, filename, 4 * N))
+        If s.Length - 17 < k * N Then Throw New ArgumentException(sprintf("%s.process - incorrect number %d of taps found in the filter file %s; %d expected.", Me.GetType.Name, s.Length - 17, filename, k * N))
         Dim h(k - 1)() As Double
         Dim i, j As Integer
         i = 0
@@ -137,7 +137,7 @@ Public Class SpectralProcessing
             Dim row = h(j)
             For m As Integer = 0 To N - 1
                 i += 1 : row(m) = CDbl(s(i))
-                If Math.Abs(row(m)) > scale Then scale = row(m)
+                If Math.Abs(row(m)) > scale Then scale = Math.Abs(row(m))
             Next
         Next
         For j = 0 To k - 1

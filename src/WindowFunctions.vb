@@ -23,7 +23,7 @@ Public Class WindowFunctions
             Case wfType.Hanning
                 a = {0.5, 0.5}
             Case wfType.Hamming
-                a = {0.54, -0.46}
+                a = {0.54, 0.46}
             Case wfType.Blackman
                 a = {0.4265907136715391, 0.4965606190885641, 0.07684866723989682}
             Case wfType.Nuttall
@@ -33,6 +33,7 @@ Public Class WindowFunctions
             Case wfType.BlackmanHarris
                 a = {0.35875, 0.48829, 0.14128, 0.01168}
             Case wfType.FlatTop
+                a = {0.21557895, 0.41663158, 0.277263158, 0.083578947, 0.006947368}
         End Select
         ReDim wd(N - 1)
         ReDim ws(N - 1)

@@ -243,6 +243,53 @@ Public Class IntegrateTests
     End Sub
 
     <Fact>
+    Sub AStartThatFailsLeavesTheReceiverAndTheButtonsFree()
+        Using form = OpenMainForm()
+            Configure(form, NewFolder(), "intdatasinkbox", "1")
+            For Each box In {form.RSSScaleBox, form.RecordRangeBox}
+                Dim text = box.Text
+                box.Text = "x"
+                Using WhenRunning(form, 500, AddressOf form.IntegrateButton.PerformClick)
+                    form.IntegrateButton.PerformClick()
+                End Using
+                Assert.StartsWith("SDRplay API 3 - ", form.StatusText.Text)
+                Assert.Null(GetPrivate(form, "device"))
+                Assert.True(form.StreamingButton.Enabled)
+                box.Text = text
+            Next
+            Assert.NotEmpty(RunSps(form, 1000).Item2)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub RssHeaderCarriesACentreAboveTwoGigahertz()
+        Dim server As New RSS.RSSServer(FreePort(), 5, 1000, 2500000000.0)
+        Try
+            Assert.StartsWith("F 2500000000|S 4000|", server.IntroString())
+        Finally
+            server.stopAll()
+        End Try
+    End Sub
+
+    <Fact>
+    Sub FilterTapsAndWindowsKeepTheirShape()
+        ' Two rows of 8 taps: the largest in size, -3, scales to -1.5 and keeps its sign.
+        Dim taps As String = Path.Combine(NewFolder(), "taps.fcf")
+        File.WriteAllText(taps, String.Join(vbLf, Enumerable.Repeat("%", 16)) & vbLf & "Numerator:" & vbLf &
+                          String.Join(vbLf, {"1", "-3", "1", "1", "1", "1", "1", "1", "1", "1", "1", "1", "1", "1", "1", "0.5"}) & vbLf)
+        Dim spec As New SpectralProcessing(8, 1, 0.1)
+        Dim h = spec.LoadFilterTaps(taps, 2, 8)
+        spec.close()
+        Assert.Equal(-1.5, h(0)(1))
+        Assert.Equal(0.25, h(1)(7))
+        ' Hamming and flat top weigh the middle of the block most.
+        For Each type In {WindowFunctions.wfType.Hamming, WindowFunctions.wfType.FlatTop}
+            Dim w = New WindowFunctions(8, type) * {1.0, 1.0, 1.0, 1.0, 1.0, 1.0, 1.0, 1.0}
+            Assert.Equal(4, Array.IndexOf(w, w.Max()))
+        Next
+    End Sub
+
+    <Fact>
     Sub IntegrateWritesSidLinesForTheChosenStations()
         Environment.SetEnvironmentVariable("SDRPLAY_STUB_TONE_HZ", "60000")
         Using form = OpenMainForm()

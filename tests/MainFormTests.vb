@@ -24,6 +24,7 @@ Public Class MainFormTests
             form.LogScaleMenuItem.PerformClick()
             form.RSS14BitMenuItem.PerformClick()
             form.GainUpButton.PerformClick()
+            GetType(SDRPlay2RSS).GetField("IntegrateDataPath", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(form, "Žirmūnai")
             form.saveconfig(path)
         End Using
         Using form = OpenMainForm()
@@ -39,6 +40,7 @@ Public Class MainFormTests
             Assert.True(form.StreamLogScaleMenuItem.Checked)
             Assert.True(form.RSS14BitMenuItem.Checked)
             Assert.Equal("Gain reduction (41)", form.GainReductionBox.Text)
+            Assert.Equal("Žirmūnai", GetPrivate(form, "IntegrateDataPath"))
             Assert.Equal("Configuration loaded.", form.StatusText.Text)
         End Using
     End Sub

@@ -104,8 +104,8 @@ Namespace RSS
         ''' </summary>
         Public Function IntroString() As String
             ' Example: df 1000, 5 channels and centre 1,000,000 give "F 1000000|S 4000|O 0|A
-            ' 4095|C 5|". CInt throws OverflowException above Integer.MaxValue, about 2.1 GHz.
-            Return sprintf("F %d|S %d|O %d|A %d|C %d|", CInt(freqcent), CInt(freqspan), CInt(FreqOffset), CInt(bitmax), ExportedChannelCount)
+            ' 4095|C 5|". CLng keeps centres above 2.1 GHz from overflowing.
+            Return sprintf("F %d|S %d|O %d|A %d|C %d|", CLng(freqcent), CLng(freqspan), CLng(FreqOffset), CInt(bitmax), ExportedChannelCount)
         End Function
         Public Function IntroByte() As Byte()
             Return Encoding.ASCII.GetBytes(IntroString())
@@ -322,11 +322,11 @@ Namespace RSS
                         If line.StartsWith("RSSCTL/1|", StringComparison.Ordinal) Then
                             ProcessControlLine(line.Substring(9))
                         End If
-
-                        ' Checked only after a complete line; a remainder above 8192 characters is
-                        ' dropped.
-                        If packet.Length > &H2000 Then packet.Length = 0
                     End While
+
+                    ' Checked after the complete lines are taken; a remainder above 8192
+                    ' characters is dropped.
+                    If packet.Length > &H2000 Then packet.Length = 0
                 End While
             Catch ex As SocketException
                 ' Normal when the GUI disconnects or the socket is closed.
