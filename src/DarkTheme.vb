@@ -354,8 +354,8 @@ Module DarkTheme
         Else
 
             button.FlatStyle = FlatStyle.Standard
-            button.UseVisualStyleBackColor = True
             button.BackColor = SystemColors.Control
+            button.UseVisualStyleBackColor = True
             button.ForeColor = SystemColors.ControlText
 
         End If

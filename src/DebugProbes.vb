@@ -70,7 +70,7 @@ Module DebugProbes
                 Throw New Exception("LoadLibrary failed")
             End If
             openOk = True
-            Dim hModule As IntPtr = LoadLibrary(dllPath)
+            Dim hModule As IntPtr = hLib
             If hModule = IntPtr.Zero Then
                 sb.AppendLine("ERROR: LoadLibrary failed.")
                 System.IO.File.WriteAllText(logPath, sb.ToString())
@@ -89,6 +89,7 @@ Module DebugProbes
                 sb.AppendLine("ERROR: Missing exports (Open/Close/GetDevices).")
                 File.WriteAllText(logPath, sb.ToString())
                 MsgBox("Missing required exports in the DLL." & vbCrLf & "See " & logPath, MsgBoxStyle.Critical)
+                Kernel32.FreeLibrary(hLib)
                 Exit Sub
             End If
 
@@ -103,6 +104,7 @@ Module DebugProbes
             If rcOpen <> 0 Then ' 0 = sdrplay_api_Success
                 File.WriteAllText(logPath, sb.ToString())
                 MsgBox("sdrplay_api_Open failed rc=" & rcOpen & vbCrLf & "See " & logPath, MsgBoxStyle.Critical)
+                Kernel32.FreeLibrary(hLib)
                 Exit Sub
             End If
 
