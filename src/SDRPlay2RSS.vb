@@ -542,6 +542,8 @@ Public Class SDRPlay2RSS
             ' A start that failed outside the handlers above frees the receiver and the buttons.
             If device IsNot Nothing Then device.SafeShutdown("Integrate failed")
             device = Nothing
+            BiasTCheckBox.Enabled = True
+            UpdateReceiverMenus()
             IntegrateButton.BackColor = bgcolor
             StreamingButton.Enabled = True
             integratebusy = False

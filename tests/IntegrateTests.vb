@@ -257,6 +257,10 @@ Public Class IntegrateTests
                 Assert.True(form.StreamingButton.Enabled)
                 box.Text = text
             Next
+            ' Stream frees the receiver the same way.
+            form.RSSScaleBox.Text = "x"
+            form.StreamingButton.PerformClick()
+            form.RSSScaleBox.Text = "0.01"
             Assert.NotEmpty(RunSps(form, 1000).Item2)
         End Using
     End Sub
