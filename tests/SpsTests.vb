@@ -72,7 +72,7 @@ Public Class SpsTests
         Using t As New Timer With {.Interval = 200}
             AddHandler t.Tick, Sub()
                                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                                       f.Close()
+                                       If f.Modal Then f.Close()
                                    Next
                                End Sub
             t.Start()
