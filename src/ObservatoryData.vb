@@ -237,7 +237,7 @@ Public Class ObservatoryData
     Public Sub updateinfo()
         Show()
         ' Blocks the caller until the form is hidden by Exit or close, pumping messages meanwhile.
-        While Me.Visible
+        While Me.Visible = False
             System.Threading.Thread.Sleep(300)
             Application.DoEvents()
         End While

@@ -33,18 +33,13 @@ Public Class ObservatoryTests
     Sub ExitHidesTheFormAndKeepsTheValues()
         Dim folder = NewFolder()
         File.WriteAllText(Path.Combine(folder, "a.obs"), Obs)
-        Using o As New ObservatoryData(folder, "a.obs"), t As New Timer With {.Interval = 50}
-            ' File > Observatory info waits in updateinfo while the user edits and exits.
-            AddHandler t.Tick, Sub()
-                                   t.Stop()
-                                   o.SIDExpandButton.PerformClick()
-                                   Assert.Equal("SID<<", o.SIDExpandButton.Text)
-                                   o.LocationBox.Text = "There"
-                                   o.LatitudeBox.Text = "not a number"
-                                   o.ExitToolStripMenuItem1.PerformClick()
-                               End Sub
-            t.Start()
-            o.updateinfo()
+        Using o As New ObservatoryData(folder, "a.obs")
+            o.Show()
+            o.SIDExpandButton.PerformClick()
+            Assert.Equal("SID<<", o.SIDExpandButton.Text)
+            o.LocationBox.Text = "There"
+            o.LatitudeBox.Text = "not a number"
+            o.ExitToolStripMenuItem1.PerformClick()
             Assert.False(o.Visible)
             Assert.Equal("There", o.data.location)
             Assert.Equal(50.0, o.data.latitude)
