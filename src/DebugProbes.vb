@@ -9,10 +9,6 @@ Imports Microsoft.Win32
 ''' </summary>
 Module DebugProbes
 
-    <DllImport("kernel32", EntryPoint:="LoadLibrary", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Private Function LoadLibrary(path As String) As IntPtr
-    End Function
-
     ''' <summary>
     ''' GetProcAddress exists only as an ANSI function, so export names are marshalled as ANSI.
     ''' </summary>
