@@ -12,8 +12,8 @@ Imports Microsoft.Win32
 
 Partial Public Class SdrplayApi3Adapter
     ''' <summary>
-    ''' Values are cast straight to the native antennaSel for RSPdx models and compared as 1 and 3
-    ''' in the RSP2/RSPduo mapping, so they must not be renumbered.
+    ''' Values are cast straight to the native antennaSel for RSPdx models, so they must not be
+    ''' renumbered.
     ''' </summary>
     Public Enum AntennaPort
         A = 0
@@ -34,7 +34,7 @@ Partial Public Class SdrplayApi3Adapter
     Public Shared Function GetProcAddress(hModule As IntPtr, procName As String) As IntPtr
     End Function
 
-#Region "Enums / basic types"
+#Region "Native function delegates"
 
     ''' <summary>
     ''' Each delegate below must keep Cdecl and the exact parameter order of its native export,
@@ -303,16 +303,16 @@ Partial Public Class SdrplayApi3Adapter
                 Marshal.Copy(pChanged, before, 0, before.Length)
                 Dim rx = Marshal.PtrToStructure(Of sdrplay_api_RxChannelParamsT)(ch)
                 If HwVersion = 2 Then
-                    ' Hi-Z (3) is routed through the AM port; antennaSel is then 6 for port B and
+                    ' Hi-Z is routed through the AM port; antennaSel is then 6 for port B and
                     ' 5 for ports A and Hi-Z.
-                    rx.rsp2TunerParams.amPortSel = If(port = 3, 1, 0)
-                    rx.rsp2TunerParams.antennaSel = If(port = 1, 6, 5)
+                    rx.rsp2TunerParams.amPortSel = If(port = AntennaPort.HiZ, 1, 0)
+                    rx.rsp2TunerParams.antennaSel = If(port = AntennaPort.B, 6, 5)
                     reasonChanged = 768       ' antenna and AM port
                 Else
                     ' On Tuner B reasonChanged stays 0, so the struct is written back unchanged
                     ' and no Update is sent.
                     If _chosenTuner = sdrplay_api_TunerSelectT.sdrplay_api_Tuner_A Then
-                        rx.rspDuoTunerParams.tuner1AmPortSel = If(port = 3, 1, 0)
+                        rx.rspDuoTunerParams.tuner1AmPortSel = If(port = AntennaPort.HiZ, 1, 0)
                         reasonChanged = 268435456 ' sdrplay_api_Update_RspDuo_AmPortSelect
                     End If
                 End If
@@ -766,8 +766,6 @@ Partial Public Class SdrplayApi3Adapter
     ''' delegates are then Nothing.
     ''' </summary>
     Public Sub StopAndCleanup(Optional reason As String = Nothing)
-        Dim prefix = If(String.IsNullOrEmpty(reason), "", reason & " | ")
-
         ' 1) Uninit (ignore errors)
         Try
             ' Uninit runs only while streaming; the flag is cleared right after, even if Uninit
@@ -829,8 +827,6 @@ Partial Public Class SdrplayApi3Adapter
     ''' empties the packet queue.
     ''' </summary>
     Public Sub [Stop](Optional reason As String = Nothing)
-        Dim prefix = If(String.IsNullOrEmpty(reason), "", reason & " | ")
-
         ' If the API was never successfully opened, there is nothing to do
         If Not _opened Then
             ClearQueues()
@@ -998,7 +994,7 @@ Partial Public Class SdrplayApi3Adapter
                              numSamples As UInteger, reset As UInteger, cbContext As IntPtr)
 
         ' Counts every callback, including empty and discarded ones.
-        Dim c = Interlocked.Increment(_packetCount) Mod 5000
+        Interlocked.Increment(_packetCount)
 
         If numSamples = 0UI Then Return
         If Volatile.Read(_consumeEnabled) = 0 Then Return
@@ -1197,10 +1193,6 @@ Partial Public Class SdrplayApi3Adapter
     Private Sub Must(rc As sdrplay_api_ErrT, what As String)
         If rc <> sdrplay_api_ErrT.sdrplay_api_Success Then Throw New InvalidOperationException("SDRplay API call failed: " & what & " rc=" & CInt(rc).ToString() & " (" & rc.ToString() & ")")
     End Sub
-
-    Private Shared Function uncheckedTick(v As Integer) As Integer
-        Return v
-    End Function
 
     ''' <summary>
     ''' Unlike GetFn, this checks that the DLL is loaded and throws EntryPointNotFoundException,
