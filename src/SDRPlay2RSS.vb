@@ -7,7 +7,7 @@ Imports System.Threading
 ''' </summary>
 Public Class SDRPlay2RSS
     Private Shared MHz As Double = 1000000.0R
-    Private Shared kHz As Double = 1.0R * 1000
+    Private Shared kHz As Double = 1000.0R
 
     Public ServerPort As Integer = 8888
     ''' <summary>
@@ -154,7 +154,6 @@ Public Class SDRPlay2RSS
         Dim centerfrequency As Object
         Dim samplerate As Object
         Dim framesize As Integer
-        Dim ours As Integer
 
         If Not streamingbusy Then
             IntegrateButton.Enabled = False
@@ -163,8 +162,7 @@ Public Class SDRPlay2RSS
             StatusText.Text = "Streaming ..."
             bgcolor = StreamingButton.BackColor
             StreamingButton.BackColor = Drawing.Color.Yellow
-            ours = RFBandwidthBox.SelectedIndex
-            Select Case ours
+            Select Case RFBandwidthBox.SelectedIndex
                 Case 0
                     bwidth = SDRPlay.mir_sdr_Bw_MHzT.mir_sdr_BW_0_200
                 Case 1
@@ -422,8 +420,7 @@ Public Class SDRPlay2RSS
                 Application.DoEvents()
                 StatusText.Text = "Integrating ..."
                 StreamingButton.Enabled = False
-                Dim ours As Integer = RFBandwidthBox.SelectedIndex
-                Select Case ours
+                Select Case RFBandwidthBox.SelectedIndex
                     Case 0
                         bwidth = SDRPlay.mir_sdr_Bw_MHzT.mir_sdr_BW_0_200
                     Case 1
@@ -479,7 +476,6 @@ Public Class SDRPlay2RSS
                         bgcolor = IntegrateButton.BackColor
                         IntegrateButton.BackColor = Drawing.Color.Yellow
                         Dim datasink As SDRPlay.DataSinkType
-                        datasink = Nothing
                         Select Case IntDataSinkBox.SelectedIndex
                             Case 0
                                 datasink = SDRPlay.DataSinkType.RSS
@@ -854,7 +850,7 @@ Public Class SDRPlay2RSS
                 ' Antenna numbers outside 0..3 fall back to port 0. Any tuner value other than 2
                 ' becomes 1.
                 selectedInput = CType(If(antennaPortNumber >= 0 AndAlso antennaPortNumber <= 3, antennaPortNumber, 0), SdrplayApi3Adapter.AntennaPort)
-                selectedTuner = CType(If(tunerNumber = 2, 2, 1), SdrplayApi3Adapter.sdrplay_api_TunerSelectT)
+                selectedTuner = If(tunerNumber = 2, SdrplayApi3Adapter.sdrplay_api_TunerSelectT.sdrplay_api_Tuner_B, SdrplayApi3Adapter.sdrplay_api_TunerSelectT.sdrplay_api_Tuner_A)
                 UpdateReceiverMenus()
 
                 Try
@@ -1194,7 +1190,7 @@ Public Class SDRPlay2RSS
         MsgBox(myAppInfo.ProductName + "   " + myAppInfo.Version.ToString + vbCrLf + myAppInfo.Description + vbCrLf + myAppInfo.CompanyName, MsgBoxStyle.OkOnly, Me.GetType.Name)
     End Sub
 
-    Private Sub RFBandwidthBox_SelectedIndexChanged(senser As Object, e As EventArgs) Handles RFBandwidthBox.SelectedIndexChanged
+    Private Sub RFBandwidthBox_SelectedIndexChanged(sender As Object, e As EventArgs) Handles RFBandwidthBox.SelectedIndexChanged
         Dim band As Double
         Select Case RFBandwidthBox.SelectedIndex
             Case 0
@@ -1294,8 +1290,7 @@ Public Class SDRPlay2RSS
     ''' </summary>
     Public Sub statustextcallback(s As String)
         If Me.InvokeRequired Then
-            Dim System_add As New changecontroltextdelegate(AddressOf statustextcallback)
-            Me.Invoke(System_add, New Object() {s})
+            Me.Invoke(New changecontroltextdelegate(AddressOf statustextcallback), New Object() {s})
         Else
             StatusText.Text = s
         End If
