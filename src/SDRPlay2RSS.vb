@@ -51,7 +51,7 @@ Public Class SDRPlay2RSS
     ''' One gain-reduction step is treated as 2 dB, so 10^(2/20) ≈ 1.259 is the amplitude ratio per
     ''' step.
     ''' </summary>
-    Private dB As Double = 10 ^ (2 / 20)
+    Private gainStepFactor As Double = 10 ^ (2 / 20)
     ''' <summary>
     ''' Path of the config last loaded or saved. It stays Nothing until then, so Save opens a
     ''' dialog.
@@ -1009,9 +1009,9 @@ Public Class SDRPlay2RSS
                 If LogScaleMenuItem.Checked Then
                     device.Offset += 1
                 Else
-                    device.RSSScale = CDbl(ParseDecimal(RSSScaleBox.Text)) * dB
+                    device.RSSScale = CDbl(ParseDecimal(RSSScaleBox.Text)) * gainStepFactor
                     RSSScaleBox.Text = sprintf(device.RSSScale, "%5.3f")
-                    device.Offset /= dB
+                    device.Offset /= gainStepFactor
                 End If
                 OffsetLabel.Text = sprintf("%-5.3f", device.Offset)
             End If
@@ -1032,9 +1032,9 @@ Public Class SDRPlay2RSS
                 If LogScaleMenuItem.Checked Then
                     device.Offset -= 1
                 Else
-                    device.RSSScale = CDbl(ParseDecimal(RSSScaleBox.Text)) / dB
+                    device.RSSScale = CDbl(ParseDecimal(RSSScaleBox.Text)) / gainStepFactor
                     RSSScaleBox.Text = Format(device.RSSScale, "0.00")
-                    device.Offset *= dB
+                    device.Offset *= gainStepFactor
                 End If
                 OffsetLabel.Text = sprintf("%-5.3f", device.Offset)
             End If
