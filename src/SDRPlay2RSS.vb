@@ -237,12 +237,12 @@ Public Class SDRPlay2RSS
                 Try
                     device.Streaming(stopflag, lower, higher, datasink, StatusText, obs.data, StreamingDataPath)
                     statustextcallback("Done.")
-                Catch signalException As System.IO.DirectoryNotFoundException
-                    statustextcallback(Me.GetType.Name + ".Integrate - " + signalException.Message)
-                    SDRPlay.log(signalException, "SDRPlay2RSS.log")
-                Catch signalException As IndexOutOfRangeException
-                    statustextcallback("SDRPlayTest.Streaming - " + signalException.Message)
-                    SDRPlay.log(signalException, "SDRPlay2RSS.log")
+                Catch ex As System.IO.DirectoryNotFoundException
+                    statustextcallback(Me.GetType.Name + ".Integrate - " + ex.Message)
+                    SDRPlay.log(ex, "SDRPlay2RSS.log")
+                Catch ex As IndexOutOfRangeException
+                    statustextcallback("SDRPlayTest.Streaming - " + ex.Message)
+                    SDRPlay.log(ex, "SDRPlay2RSS.log")
                 End Try
 
                 ' Copies back settings changed during the run, by buttons or the control client,
@@ -253,20 +253,20 @@ Public Class SDRPlay2RSS
                 BiasTCheckBox.Enabled = True
                 UpdateReceiverMenus()
 
-            Catch signalException As System.IO.IOException
-                statustextcallback(Me.GetType.Name + ".Integrate - " + signalException.GetType.ToString + " (define observatory?)")
+            Catch ex As System.IO.IOException
+                statustextcallback(Me.GetType.Name + ".Integrate - " + ex.GetType.ToString + " (define observatory?)")
                 Thread.Sleep(3000)
-                SDRPlay.log(signalException, "SDRPlay2RSS.log")
-            Catch signalException As NullReferenceException
-                statustextcallback(Me.GetType.Name + ".Integrate - " + signalException.GetType.ToString + " (define observatory?)")
+                SDRPlay.log(ex, "SDRPlay2RSS.log")
+            Catch ex As NullReferenceException
+                statustextcallback(Me.GetType.Name + ".Integrate - " + ex.GetType.ToString + " (define observatory?)")
                 Thread.Sleep(3000)
-                SDRPlay.log(signalException, "SDRPlay2RSS.log")
-            Catch signalException As ArgumentException
-                statustextcallback("SDRPlayTest.Streaming - " + signalException.Message)
-                SDRPlay.log(signalException, "SDRPlay2RSS.log")
-            Catch signalException As Exception
-                statustextcallback("SDRplay API 3 - " + signalException.Message)
-                SDRPlay.log(signalException, "SDRPlay2RSS.log")
+                SDRPlay.log(ex, "SDRPlay2RSS.log")
+            Catch ex As ArgumentException
+                statustextcallback("SDRPlayTest.Streaming - " + ex.Message)
+                SDRPlay.log(ex, "SDRPlay2RSS.log")
+            Catch ex As Exception
+                statustextcallback("SDRplay API 3 - " + ex.Message)
+                SDRPlay.log(ex, "SDRPlay2RSS.log")
             End Try
             ' Runs after every outcome, since all exceptions are caught above. It re-enables the
             ' other mode and clears stopflag so the next run does not stop at once.
@@ -444,9 +444,9 @@ Public Class SDRPlay2RSS
                 Dim framesize As Integer = 1 << (FrameSizeBox1.SelectedIndex + 3)
                 Try
                     ParseRecordRange(RecordRangeBox.Text, centerfrequency, lowerfs, higherfs)
-                Catch signalException As Exception
-                    statustextcallback(Me.GetType.Name + ".Integrate - " + signalException.GetType.ToString)
-                    SDRPlay.log(signalException, "SDRPlay2RSS.log")
+                Catch ex As Exception
+                    statustextcallback(Me.GetType.Name + ".Integrate - " + ex.GetType.ToString)
+                    SDRPlay.log(ex, "SDRPlay2RSS.log")
                     Throw
                 End Try
                 If bwidth / kHz > samplerate / MHz Then
@@ -490,26 +490,26 @@ Public Class SDRPlay2RSS
                             device.Integrating(CDbl(ParseDecimal(IntTimeBox.Text)), lowerfs, higherfs, stopflag, pfb, bgs, Integraterecordtime, obs, input, datasink, SIDRetriesBox.SelectedIndex, IntegrateDataPath, FilterTapsPath, 0.2)
                             statustextcallback("Done.")
                             BackgroundSubtractionToolStripMenuItem.Checked = False
-                        Catch signalException As Exception
-                            statustextcallback(Me.GetType.Name + ".Integrate - " + signalException.GetType.ToString)
-                            SDRPlay.log(signalException, "SDRPlay2RSS.log")
+                        Catch ex As Exception
+                            statustextcallback(Me.GetType.Name + ".Integrate - " + ex.GetType.ToString)
+                            SDRPlay.log(ex, "SDRPlay2RSS.log")
                         End Try
                         offset = device.Offset
                         gr = device.GainReduction
                         device = Nothing
                         BiasTCheckBox.Enabled = True
                         UpdateReceiverMenus()
-                    Catch signalException As System.IO.IOException
-                        statustextcallback(Me.GetType.Name + ".Integrate - " + signalException.GetType.ToString + " (define observatory?)")
+                    Catch ex As System.IO.IOException
+                        statustextcallback(Me.GetType.Name + ".Integrate - " + ex.GetType.ToString + " (define observatory?)")
                         Thread.Sleep(3000)
-                        SDRPlay.log(signalException, "SDRPlay2RSS.log")
-                    Catch signalException As NullReferenceException
-                        statustextcallback(Me.GetType.Name + ".Integrate - " + signalException.GetType.ToString + " (define observatory?)")
+                        SDRPlay.log(ex, "SDRPlay2RSS.log")
+                    Catch ex As NullReferenceException
+                        statustextcallback(Me.GetType.Name + ".Integrate - " + ex.GetType.ToString + " (define observatory?)")
                         Thread.Sleep(3000)
-                        SDRPlay.log(signalException, "SDRPlay2RSS.log")
-                    Catch signalException As ArgumentException
-                        statustextcallback(Me.GetType.Name + ".Integrate - " + signalException.GetType.ToString)
-                        SDRPlay.log(signalException, "SDRPlay2RSS.log")
+                        SDRPlay.log(ex, "SDRPlay2RSS.log")
+                    Catch ex As ArgumentException
+                        statustextcallback(Me.GetType.Name + ".Integrate - " + ex.GetType.ToString)
+                        SDRPlay.log(ex, "SDRPlay2RSS.log")
                     End Try
                 End If
                 IntegrateButton.BackColor = bgcolor
@@ -532,9 +532,9 @@ Public Class SDRPlay2RSS
                 integratebusy = False
                 stopflag = True
             End If
-        Catch signalException As Exception
-            statustextcallback("SDRplay API 3 - " + signalException.Message)
-            SDRPlay.log(signalException, "SDRPlay2RSS.log")
+        Catch ex As Exception
+            statustextcallback("SDRplay API 3 - " + ex.Message)
+            SDRPlay.log(ex, "SDRPlay2RSS.log")
             ' A start that failed outside the handlers above frees the receiver and the buttons.
             If device IsNot Nothing Then device.SafeShutdown("Integrate failed")
             device = Nothing
@@ -1056,8 +1056,8 @@ Public Class SDRPlay2RSS
                 offset += CDbl(ParseDecimal(OffsetIncrementBox.Text))
                 OffsetLabel.Text = offset.ToString
             End If
-        Catch signalException As System.InvalidCastException
-            StatusText.Text = Me.GetType.Name + ".OffsetUpButton_click - " + signalException.Message
+        Catch ex As System.InvalidCastException
+            StatusText.Text = Me.GetType.Name + ".OffsetUpButton_click - " + ex.Message
         End Try
     End Sub
 
@@ -1070,8 +1070,8 @@ Public Class SDRPlay2RSS
                 offset -= CDbl(ParseDecimal(OffsetIncrementBox.Text))
                 OffsetLabel.Text = sprintf("%-5.3f", offset)
             End If
-        Catch signalException As System.InvalidCastException
-            StatusText.Text = Me.GetType.Name + ".OffsetDownButton_click - " + signalException.Message
+        Catch ex As System.InvalidCastException
+            StatusText.Text = Me.GetType.Name + ".OffsetDownButton_click - " + ex.Message
         End Try
     End Sub
 
