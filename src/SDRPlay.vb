@@ -86,7 +86,7 @@ Partial Public Class SDRPlay
     Public RSSOutputDepth As RSS.RSSOutputBits = RSS.RSSOutputBits.twelvebit
     Private Const c As RSS.ColorRes = RSS.ColorRes.twelvebit
 
-    'New parameters for triggering.
+    'Parameters for triggering.
     Public TrigThreshold As Single = 0.0F
     Public backgroundaveragecount As Integer = 10
     Public StreamingDuration As Long = 40000
@@ -144,7 +144,6 @@ Partial Public Class SDRPlay
     Public retries As Integer = 1
 
 
-    ' Separate wrapper functions for API v3 conversion
     Private Function ReadOnePacketInto(ibuf As Short(), qbuf As Short(), ByRef sampleNum As UInteger, ByRef grChanged As Integer, ByRef rfChanged As Integer, ByRef fsChanged As Integer) As Boolean
         If _api3.ReadPacket(ibuf, qbuf, sampleNum, grChanged, rfChanged, fsChanged, 1000) <> SdrplayApi3Adapter.sdrplay_api_ErrT.sdrplay_api_Success Then
             Return False
@@ -166,8 +165,6 @@ Partial Public Class SDRPlay
         End If
     End Sub
 
-    ' ========== SDRPlay API v3 integration ==========
-    ' New constructor using API v3
     Public Sub New(frequencyin As Double, bw As mir_sdr_Bw_MHzT, samplerateval As Double, framesize As Integer, ant As mir_sdr_RSPII_AntennaSelectT, Optional sa As Boolean = False, Optional scb As changecontroltextdelegate = Nothing, Optional selectedInput As SdrplayApi3Adapter.AntennaPort = SdrplayApi3Adapter.AntennaPort.A, Optional selectedTuner As SdrplayApi3Adapter.sdrplay_api_TunerSelectT = SdrplayApi3Adapter.sdrplay_api_TunerSelectT.sdrplay_api_Tuner_A)
         SwitchedAntennas = sa
         ' Initialize API v3 adapter with custom API path
