@@ -217,36 +217,14 @@ Namespace RSS
                     printf("RSS.RSSServer.spectrum - chan count %d; rcvrs x cc %d; byte len %d", ExportedChannelCount, numchan, t)
                 End If
                 If S.Length <> numchan Then Throw New ArgumentException(sprintf("%s.DataHandler - array provided (%d) does not have the correct length (%d).", Me.GetType().Name, S.Length, numchan))
-                Static nIter As Integer
-                nIter += 1
-
-
-                If nIter Mod 50 = 0 Then
-                    Dim ds As Double = [Double].PositiveInfinity
-                    Dim dm As Double = [Double].NegativeInfinity
-                    For Each d As Object In S
-                        If d < ds Then ds = d
-                        If d > dm Then dm = d
-                    Next
-                End If
                 ' Each value becomes scale*bitmax*(S+offset), clamped to 0..bitmax. With 12 bits,
                 ' scale 1 and offset 0, S=0.5 gives 2047.5, which CInt rounds to even, 2048; S=1.2
                 ' gives 4095.
                 Dim dataScaled As Double = scale * bitmax
-                Dim countlow As Integer = 0, counthigh As Integer = 0
                 For i As Integer = 0 To numchan - 1
-                    Dim resclaed As Double = dataScaled * (S(i) + offset)
-                    If resclaed <= bitmin Then
-                        countlow += 1
-                    ElseIf resclaed >= bitmax Then
-                        counthigh += 1
-                    End If
-                    data(i) = CInt(Math.Max(bitmin, Math.Min(resclaed, bitmax)))
+                    Dim rescaled As Double = dataScaled * (S(i) + offset)
+                    data(i) = CInt(Math.Max(bitmin, Math.Min(rescaled, bitmax)))
                 Next
-                Static niter2 As Long
-                niter2 += 1
-                If niter2 > 10 AndAlso niter2 Mod 50 = 0 Then
-                End If
                 Array.Reverse(data)
                 Buffer.BlockCopy(data, 0, send, 0, send.Length - 2)
                 If bigendian Then
@@ -254,22 +232,11 @@ Namespace RSS
                     Dim l As Integer = send.Length - 3
                     For i As Integer = 0 To l Step 2
                         Dim tmp As Byte = send(i)
-                        Dim i1 As Integer = i + 1
-                        send(i) = send(i1)
-                        send(i1) = tmp
+                        send(i) = send(i + 1)
+                        send(i + 1) = tmp
                     Next
                 End If
                 SendComplete(send)
-                Dim len As Integer = send.Length
-
-                Static niter3 As Long
-                niter3 += 1
-                If niter3 <= 10 OrElse niter3 Mod 50 = 0 Then
-                    Dim k11 As Integer = Math.Min(16, send.Length)
-                    Dim k12 As Integer = Math.Max(0, send.Length - 16)
-                    Dim start = BitConverter.ToString(send, 0, k11).Replace("-", " ")
-                    Dim tappo = BitConverter.ToString(send, k12, send.Length - k12).Replace("-", " ")
-                End If
             End Set
         End Property
 
