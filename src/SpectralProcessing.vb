@@ -190,8 +190,7 @@ Public Class SpectralProcessing
         Else
             Dim ddata = info.buf1b          ' Double buffer holding portion of original data
             If ddata Is Nothing Then
-                Dim ex = New InvalidOperationException("process(): info.buf1b is Nothing in Double path")
-                Throw ex
+                Throw New InvalidOperationException("process(): info.buf1b is Nothing in Double path")
             End If
             dr = ddata.Length \ (n4)
             ik = 0
@@ -263,9 +262,7 @@ Public Class SpectralProcessing
             ' zero. bound records the frames actually summed so the average stays correct after an
             ' early stop.
             If i Mod Me.pollinterval = 0 Then
-                Dim t2 As DateTime = [DateAndTime].Now
-                Dim detlta As TimeSpan = t2.Subtract(tstart)
-                If detlta.TotalSeconds > info.timelimit Then
+                If [DateAndTime].Now.Subtract(tstart).TotalSeconds > info.timelimit Then
                     bound = i + 1
                     Exit For
                 End If
@@ -421,14 +418,14 @@ Public Class SpectralProcessing
         End If
     End Sub
     Public Shared Sub log(ByVal ex As Exception, Optional ByVal filename As String = "SpectralProcessing.log")
-        Static com As New elog(AddressOf My.Computer.FileSystem.WriteAllText)
+        Static logger As New elog(AddressOf My.Computer.FileSystem.WriteAllText)
         Static enc As System.Text.Encoding = System.Text.Encoding.ASCII
-        com(filename, "=========================================" & vbCrLf, True, enc)
-        com(filename, ex.Message & vbCrLf, True, enc)
-        com(filename, ex.StackTrace & vbCrLf, True, enc)
+        logger(filename, "=========================================" & vbCrLf, True, enc)
+        logger(filename, ex.Message & vbCrLf, True, enc)
+        logger(filename, ex.StackTrace & vbCrLf, True, enc)
         If (ex.InnerException IsNot Nothing) Then
-            com(filename, "= = = = = = = = = = = = = = = = = = = = =" & vbCrLf, True, enc)
-            com(filename, ex.InnerException.StackTrace & vbCrLf, True, enc)
+            logger(filename, "= = = = = = = = = = = = = = = = = = = = =" & vbCrLf, True, enc)
+            logger(filename, ex.InnerException.StackTrace & vbCrLf, True, enc)
         End If
     End Sub
     Public Delegate Sub elog(a As String, b As String, c As Boolean, d As System.Text.Encoding)
