@@ -85,22 +85,20 @@ Public Class SPSWriter
 
   Public Sub WriteHeader(obs As ObservatoryData.observatory)
     If Not IsNothing(obs) Then
-      If Not IsNothing(obs) Then
-        Me.observatory = obs.cc
-        Me.observer = obs.observer
-        Me.author = obs.observer
-        Me.timezone = obs.timezone
-        Me.latitude = obs.latitude
-        Me.longitude = obs.longitude
-        Me.location = obs.location
-      End If
+      Me.observatory = obs.cc
+      Me.observer = obs.observer
+      Me.author = obs.observer
+      Me.timezone = obs.timezone
+      Me.latitude = obs.latitude
+      Me.longitude = obs.longitude
+      Me.location = obs.location
     End If
 
     ' Runs before the SWEEPS line so the header count matches the rows WriteData will write.
     If Not circular AndAlso Not isfull Then
       naxis1 = currentspectrum
     End If
-    binWriter.Write(sprintf("%05d%02d%03d", 2, 2, 20).ToCharArray)
+    binWriter.Write(sprintf("%05d%02d%03d", majorversion, minorversion, minorminorversion).ToCharArray)
 
     binWriter.Write(RSSDate(dateobs))
     binWriter.Write(RSSDate(dateend))
