@@ -66,8 +66,7 @@ Module DebugProbes
                 Throw New Exception("LoadLibrary failed")
             End If
             openOk = True
-            Dim hModule As IntPtr = hLib
-            If hModule = IntPtr.Zero Then
+            If hLib = IntPtr.Zero Then
                 sb.AppendLine("ERROR: LoadLibrary failed.")
                 System.IO.File.WriteAllText(logPath, sb.ToString())
                 MsgBox("LoadLibrary failed." & vbCrLf & "See " & logPath, MsgBoxStyle.Critical)
@@ -77,9 +76,9 @@ Module DebugProbes
             End If
 
             ' --- 4) Resolve a few exports
-            Dim pOpen = GetProcAddress(hModule, "sdrplay_api_Open")
-            Dim pClose = GetProcAddress(hModule, "sdrplay_api_Close")
-            Dim pGetDevices = GetProcAddress(hModule, "sdrplay_api_GetDevices")
+            Dim pOpen = GetProcAddress(hLib, "sdrplay_api_Open")
+            Dim pClose = GetProcAddress(hLib, "sdrplay_api_Close")
+            Dim pGetDevices = GetProcAddress(hLib, "sdrplay_api_GetDevices")
 
             If pOpen = IntPtr.Zero OrElse pClose = IntPtr.Zero OrElse pGetDevices = IntPtr.Zero Then
                 sb.AppendLine("ERROR: Missing exports (Open/Close/GetDevices).")

@@ -454,7 +454,6 @@ Module Module1
                     Else
                         Dim f As String = If(places < 0, "0.000000", "0.")
                         If places > 0 Then
-                            Dim PlaceZeros As Integer = CInt(args.Substring(args.IndexOf("."c) + 1))
                             f &= Space(places).Replace(" "c, "0"c)
                         End If
                         ' round to specified places

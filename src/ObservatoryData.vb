@@ -259,14 +259,12 @@ Public Class ObservatoryData
     Public Function sidstations() As String
         ' Returns Nothing when no transmitter is selected.
         Dim res As String = Nothing
-        Dim cou As Integer = 0
         For Each i As Integer In SIDTransmittersListBox.SelectedIndices
             If res Is Nothing Then
                 res = SIDTransmittersListBox.Items(i)
             Else
                 res &= ", " & SIDTransmittersListBox.Items(i)
             End If
-            cou += 1
         Next
         Return res
     End Function
