@@ -223,9 +223,8 @@ Public Class SDRPlay2RSS
                 Catch ex As Exception
                     high = samplerate
                 End Try
-                Dim higher As Double = centerfrequency + samplerate / 2 - samplerate / framesize 'center frame
                 Dim lower As Double = centerfrequency - high / 2 'center of bottom frame
-                higher = centerfrequency + high / 2
+                Dim higher As Double = centerfrequency + high / 2
                 Dim datasink As SDRPlay.DataSinkType
                 Select Case StrDataSinkBox.SelectedIndex
                     Case 0
