@@ -109,7 +109,7 @@ Partial Public Class SDRPlay
         End Set
     End Property
 
-    Public Delegate Sub elog(ByVal a As String, ByVal b As String, ByVal c As Boolean, ByVal d As System.Text.Encoding)
+    Public Delegate Sub elog(ByVal file As String, ByVal text As String, ByVal append As Boolean, ByVal encoding As System.Text.Encoding)
 
     ''' <summary>
     ''' Appends to the file, creating it if needed. Each entry is a separator with a timestamp, the

@@ -428,5 +428,5 @@ Public Class SpectralProcessing
             logger(filename, ex.InnerException.StackTrace & vbCrLf, True, enc)
         End If
     End Sub
-    Public Delegate Sub elog(a As String, b As String, c As Boolean, d As System.Text.Encoding)
+    Public Delegate Sub elog(file As String, text As String, append As Boolean, encoding As System.Text.Encoding)
 End Class
