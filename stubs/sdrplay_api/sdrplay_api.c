@@ -1,7 +1,7 @@
 /* Stand-in for the SDRplay API 3 library (sdrplay_api.dll), its driver and service: one simulated
  * receiver that streams computed I/Q samples through the stream callback at the sample rate the
  * program set. Layouts mirror the program's own declarations (SdrplayApi3Interop.vb,
- * SdrplayApi3Adapter.2.vb). Environment:
+ * SdrplayApi3Adapter.NativeTypes.vb). Environment:
  *   SDRPLAY_STUB_HWVER    model code (1, 2, 3 RSPduo, 4, 7, 255; default 255)
  *   SDRPLAY_STUB_TONE_HZ  RF frequency of a complex tone (none when unset)
  * The tone appears at (tone - rfHz) in baseband when inside the sampled band, over noise, with
