@@ -1327,7 +1327,7 @@ Public Class SDRPlay2RSS
     End Sub
 
     Private Sub OnlineHelpMenuItem_Click(sender As Object, e As EventArgs) Handles OnlineHelpMenuItem.Click
-        Shell("cmd /c start http://help.example/SDRPlay2RSS/doc/SDRPlay2RSS.html", 6)    ' 6 = Minimize
+        Shell("cmd /c start http://help.example/SDRPlay2RSS/doc/SDRPlay2RSS.html", AppWinStyle.MinimizedNoFocus)
     End Sub
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
@@ -1343,11 +1343,11 @@ Public Class SDRPlay2RSS
     End Function
 
     Private Sub SDRPlaylogMenuItem_Click(sender As Object, e As EventArgs) Handles SDRPlaylogMenuItem.Click
-        Shell("cmd /c start SDRPlay.log", 1) 'normal
+        Shell("cmd /c start SDRPlay.log", AppWinStyle.NormalFocus)
     End Sub
 
     Private Sub SDRPlay2RSSlogMenuItem_Click(sender As Object, e As EventArgs) Handles SDRPlay2RSSlogMenuItem.Click
-        Shell("cmd /c start SDRPlay2RSS.log", 1) 'normal
+        Shell("cmd /c start SDRPlay2RSS.log", AppWinStyle.NormalFocus)
     End Sub
 
     Private Sub BiasTCheckBox_Click(sender As Object, e As EventArgs) Handles BiasTCheckBox.Click
